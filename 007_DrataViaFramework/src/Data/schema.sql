@@ -1,0 +1,14 @@
+-- The tables of the value objects, applied by DataMapping to a database that has no tables yet.
+-- A link table joins two tables, named after both in order, with a column "<Table>Id" for each.
+CREATE TABLE Owners (Id INTEGER PRIMARY KEY AUTOINCREMENT, Name TEXT);
+INSERT INTO Owners (Id, Name) VALUES (-1, 'Global');
+INSERT INTO sqlite_sequence (name, seq) VALUES ('Owners', 0);
+CREATE TABLE Users (Id INTEGER PRIMARY KEY AUTOINCREMENT, Guid TEXT, Login TEXT, WinLogon TEXT, Email TEXT,
+  FullName TEXT, UserBaseId INTEGER, OwnerId INTEGER);
+CREATE TABLE Locations (Id INTEGER PRIMARY KEY AUTOINCREMENT, Name TEXT, Description TEXT);
+CREATE TABLE Roles (Id INTEGER PRIMARY KEY AUTOINCREMENT, Guid TEXT, Name TEXT, Description TEXT, Enabled BOOLEAN,
+  SystemRole BOOLEAN, WinRole BOOLEAN, OwnerId INTEGER);
+CREATE TABLE RoleGroups (Id INTEGER PRIMARY KEY AUTOINCREMENT, Name TEXT, Description TEXT, OwnerId INTEGER);
+CREATE TABLE Roles_Users (RolesId INTEGER, UsersId INTEGER);
+CREATE TABLE RoleGroups_Users (RoleGroupsId INTEGER, UsersId INTEGER);
+CREATE TABLE RoleGroups_Roles (RoleGroupsId INTEGER, RolesId INTEGER);
