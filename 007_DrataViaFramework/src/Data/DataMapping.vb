@@ -1,4 +1,3 @@
-Imports System.Configuration
 Imports System.Reflection
 Imports Mono.Data.Sqlite
 Imports DrataVia.DataMapper.DMPAttributes
@@ -43,9 +42,7 @@ Namespace Data
                     t = t.BaseType
                 End While
             End SyncLock
-            Dim setting As ConnectionStringSettings = ConfigurationManager.ConnectionStrings(name)
-            If setting Is Nothing Then Throw New ConfigurationErrorsException("Connection string not found : " & name)
-            Return setting.ConnectionString
+            Return Library.Settings.GetConnectionString(name)
         End Function
 
         Private Shared Function OpenConnection(ByVal ItemType As Type) As SqliteConnection

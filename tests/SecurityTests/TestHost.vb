@@ -1,0 +1,38 @@
+Imports System.Security.Principal
+Imports System.Web
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Starts every test on a new database and cache, and makes the request contexts that the code
+''' reads through HttpContext.Current.
+''' </summary>
+Public MustInherit Class TestHost
+
+    Private Shared _database As String
+
+    Protected Sub New()
+        If _database Is Nothing Then
+            _database = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "security-tests.db")
+            If IO.File.Exists(_database) Then IO.File.Delete(_database)
+            ' The providers read their sections outside a hand-made request context.
+            DrataVia.User.WFUsers.GetUserObject()
+            DrataVia.User.UserBase.GetUser(0)
+        End If
+        HttpContext.Current = Nothing
+        DrataVia.Library.CacheManagement.ClearAllCache()
+    End Sub
+
+    ''' <summary>
+    ''' A request from the named user (anonymous when Nothing).
+    ''' </summary>
+    Public Shared Function Request(Optional ByVal UserName As String = Nothing, Optional ByVal Query As String = "") As HttpContext
+        Dim context As New HttpContext(New HttpRequest("", "http://localhost/default.aspx", Query), New HttpResponse(New IO.StringWriter()))
+        Dim identity As New GenericIdentity(If(UserName, ""), If(UserName Is Nothing, "", "Forms"))
+        context.User = New GenericPrincipal(identity, New String() {})
+        HttpContext.Current = context
+        Return context
+    End Function
+
+End Class
