@@ -10,17 +10,19 @@ Imports Xunit
 ''' </summary>
 Public MustInherit Class TestHost
 
-    Private Shared _database As String
+    Private Shared _databases As Integer
 
     Protected Sub New()
-        If _database Is Nothing Then
-            _database = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "security-tests.db")
-            If IO.File.Exists(_database) Then IO.File.Delete(_database)
+        HttpContext.Current = Nothing
+        If _databases = 0 Then
             ' The providers read their sections outside a hand-made request context.
             DrataVia.User.WFUsers.GetUserObject()
             DrataVia.User.UserBase.GetUser(0)
         End If
-        HttpContext.Current = Nothing
+        _databases += 1
+        Dim database As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "security-tests-" & _databases & ".db")
+        If IO.File.Exists(database) Then IO.File.Delete(database)
+        DrataVia.Library.Settings.ProgramConfiguration.ConnectionStrings.ConnectionStrings("DrataVia").ConnectionString = "Data Source=" & database
         DrataVia.Library.CacheManagement.ClearAllCache()
     End Sub
 

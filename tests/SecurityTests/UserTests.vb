@@ -32,4 +32,110 @@ Public Class UserTests
         Assert.Equal(1, DrataVia.User.UserBase.ListUser().Count)
     End Sub
 
+    Private Shared Function NewUser(ByVal Login As String, Optional ByVal Provider As DrataVia.User.Provider = Nothing) As User
+        Dim u As User = CType(If(Provider Is Nothing, WFUsers.GetUserObject(), Provider.GetUserObject()), User)
+        u.Login = Login : u.WinLogon = "DOM\" & Login : u.Email = Login & "@example.org" : u.FullName = "User " & Login
+        u.Guid = System.Guid.NewGuid().ToString()
+        Return u
+    End Function
+
+    <Fact>
+    Public Sub U2_WFUsers_FullUsers()
+        Dim u As User = NewUser("carl")
+        Dim id As Integer = WFUsers.AddUser(u)
+        Assert.True(id > 0)
+        Dim found As Object = WFUsers.GetUserObject()
+        WFUsers.GetUser(found, id)
+        Assert.Equal("User carl", found.FullName)
+        Assert.Equal("carl", WFUsers.GetUserInfo(id).Login)
+        found = WFUsers.GetUserObject() : WFUsers.GetUserbyGuid(found, u.Guid) : Assert.Equal(id, found.Id)
+        found = WFUsers.GetUserObject() : WFUsers.GetUserbyLogin(found, "carl") : Assert.Equal(id, found.Id)
+        found = WFUsers.GetUserObject() : WFUsers.GetUserbyWinLogon(found, "DOM\carl") : Assert.Equal(id, found.Id)
+        found = WFUsers.GetUserObject() : WFUsers.FindUser(found, "Email", "carl@example.org") : Assert.Equal(id, found.Id)
+
+        u.FullName = "Carl Renamed" : u.Login = "carl2"
+        Assert.True(WFUsers.UpdateUser(u))
+        found = WFUsers.GetUserObject() : WFUsers.GetUserbyLogin(found, "carl2") : Assert.Equal("Carl Renamed", found.FullName)
+        found = WFUsers.GetUserObject() : WFUsers.GetUserbyLogin(found, "carl") : Assert.Equal(0, found.Id)
+        Assert.Equal(1, WFUsers.ListUser().Count)
+        Assert.True(WFUsers.DeleteUser(id))
+        Assert.Equal(0, WFUsers.ListUser().Count)
+    End Sub
+
+    <Fact>
+    Public Sub U2_DetachedUserBaseAndUserObjectName()
+        Dim provider As New DrataVia.User.Provider()
+        Dim config As New Specialized.NameValueCollection()
+        config("DetachUserBase") = "True"
+        config("UserObjectName") = GetType(User).FullName
+        provider.Initialize("detached", config)
+
+        Dim u As User = NewUser("dora", provider)
+        Dim id As Integer = provider.AddUser(u)
+        Assert.True(u.UserBaseId > 0 AndAlso u.UserBaseId <> id)
+        Assert.Equal("dora", DrataVia.User.UserBase.GetUser(u.UserBaseId).Login)
+        Dim found As Object = provider.GetUserObject()
+        provider.GetUserbyLogin(found, "dora")
+        Assert.Equal(id, found.Id)
+
+        u.Email = "dora@example.com"
+        provider.UpdateUser(u)
+        Assert.Equal("dora@example.com", DrataVia.User.UserBase.GetUser(u.UserBaseId).Email)
+        provider.DeleteUser(id)
+        Assert.Null(DrataVia.User.UserBase.GetUser(u.UserBaseId))
+    End Sub
+
+    <Fact>
+    Public Sub U4_CurrentUser()
+        Dim id As Integer = WFUsers.AddUser(NewUser("erin"))
+        Request(Nothing)
+        Assert.Null(WFUsers.CurrentUser)
+        Request("erin")
+        Assert.Equal(id, WFUsers.CurrentUser.Id)
+        Dim authentication = CType(DrataVia.Library.Settings.ProgramConfiguration.GetSection("system.web/authentication"), System.Web.Configuration.AuthenticationSection)
+        authentication.Mode = System.Web.Configuration.AuthenticationMode.Windows
+        Try
+            Request("DOM\erin")
+            Assert.Equal(id, WFUsers.CurrentUser.Id)
+        Finally
+            authentication.Mode = System.Web.Configuration.AuthenticationMode.Forms
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub U5_Locations()
+        Dim location As New Location With {.Name = "Lisbon"}
+        Dim id As Integer = WFUsers.AddLocation(location)
+        Assert.True(id > 0)
+        location.Name = "Porto"
+        WFUsers.UpdateLocation(location)
+        Dim found As Object = New Location()
+        WFUsers.GetLocation(found, id)
+        Assert.Equal("Porto", found.Name)
+        Assert.Equal(1, WFUsers.ListLocation().Count)
+        Assert.True(WFUsers.DeleteLocation(id))
+        found = New Location()
+        WFUsers.GetLocation(found, id)
+        Assert.Null(found)
+    End Sub
+
+    <Fact>
+    Public Sub U6_Owner()
+        Request("admin")
+        Dim ownerId As Integer = DrataVia.User.Owner.Create(New DrataVia.ValueObjects.Owner With {.Name = "Acme"})
+        Assert.True(ownerId > 0)
+        Dim owner As DrataVia.ValueObjects.Owner = DrataVia.User.Owner.GetInfo(ownerId)
+        Dim roleId As Integer = DrataVia.Role.WFRoles.AddRole(New Role With {.Name = "Acme staff", .Owner = owner})
+        Dim groupId As Integer = DrataVia.Role.WFRoles.AddRoleGroup(New RoleGroup With {.Name = "Acme group", .Owner = owner})
+        owner = DrataVia.User.Owner.GetInfo(ownerId, True)
+        Assert.Equal("Acme", owner.Name)
+        Assert.Equal(roleId, owner.Roles.Single().Id)
+        Assert.Equal(groupId, owner.RoleGroups.Single().Id)
+
+        Assert.True(DrataVia.User.Owner.Delete(ownerId))
+        Assert.Null(DrataVia.Role.WFRoles.GetRole(roleId))
+        Assert.Null(DrataVia.Role.WFRoles.GetRoleGroup(groupId))
+        Assert.Null(DrataVia.User.Owner.GetInfo(ownerId))
+    End Sub
+
 End Class
