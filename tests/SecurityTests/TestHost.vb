@@ -1,8 +1,5 @@
 Imports System.Security.Principal
 Imports System.Web
-Imports Xunit
-
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Starts every test on a new database and cache, and makes the request contexts that the code
@@ -15,9 +12,12 @@ Public MustInherit Class TestHost
     Protected Sub New()
         HttpContext.Current = Nothing
         If _databases = 0 Then
-            ' The providers read their sections outside a hand-made request context.
+            ' The providers, the host's Roles and the cache's first insert read their sections
+            ' outside a hand-made request context, as they do in a program.
+            System.Web.Security.Roles.Enabled.ToString()
             DrataVia.User.WFUsers.GetUserObject()
             DrataVia.User.UserBase.GetUser(0)
+            DrataVia.Library.CacheManagement.SaveToCache("TestHost", True)
         End If
         _databases += 1
         Dim database As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "security-tests-" & _databases & ".db")

@@ -54,6 +54,7 @@ Namespace Monitoring
             If (EventType = EventTypes.Debug OrElse EventType = EventTypes.DebugInfo) AndAlso _
                Not CBool(Library.Settings.GetSetting("WFFramework.EventLog.Debug", "false")) Then Return
             Dim line As String = String.Format("{0:yyyy-MM-dd HH:mm:ss}" & vbTab & "{1}" & vbTab & "{2}" & vbTab & "{3}" & vbTab & "{4}", Now, EventType, EventCode, Source, Message)
+            If TypeOf Data Is Exception Then line &= Environment.NewLine & Data.ToString()
             SyncLock _lock
                 IO.File.AppendAllText(LogFile, line & Environment.NewLine)
             End SyncLock
