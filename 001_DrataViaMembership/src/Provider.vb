@@ -581,7 +581,7 @@ Public Class Provider
         Else
             If email <> "" Then
                 uinfo.Email = email
-                DataMapping.UpdateItem(uinfo, "")
+                User.UserBase.UpdateUser(uinfo)
             End If
         End If
 

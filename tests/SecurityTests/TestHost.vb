@@ -15,6 +15,7 @@ Public MustInherit Class TestHost
             ' The providers, the host's Roles and the cache's first insert read their sections
             ' outside a hand-made request context, as they do in a program.
             System.Web.Security.Roles.Enabled.ToString()
+            System.Web.Security.Membership.Provider.ToString()
             DrataVia.User.WFUsers.GetUserObject()
             DrataVia.User.UserBase.GetUser(0)
             DrataVia.Library.CacheManagement.SaveToCache("TestHost", True)
@@ -36,5 +37,22 @@ Public MustInherit Class TestHost
         HttpContext.Current = context
         Return context
     End Function
+
+    ''' <summary>
+    ''' Sets the program's authentication mode to Windows (or back to Forms).
+    ''' </summary>
+    Public Shared Sub UseWindowsAuthentication(ByVal Windows As Boolean)
+        Dim section = CType(DrataVia.Library.Settings.ProgramConfiguration.GetSection("system.web/authentication"), System.Web.Configuration.AuthenticationSection)
+        section.Mode = If(Windows, System.Web.Configuration.AuthenticationMode.Windows, System.Web.Configuration.AuthenticationMode.Forms)
+    End Sub
+
+    ''' <summary>
+    ''' Sets an appSettings value of the program, Nothing to remove it.
+    ''' </summary>
+    Public Shared Sub SetSetting(ByVal Key As String, ByVal Value As String)
+        Dim settings = DrataVia.Library.Settings.ProgramConfiguration.AppSettings.Settings
+        settings.Remove(Key)
+        If Value IsNot Nothing Then settings.Add(Key, Value)
+    End Sub
 
 End Class

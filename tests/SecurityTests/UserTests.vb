@@ -92,13 +92,12 @@ Public Class UserTests
         Assert.Null(WFUsers.CurrentUser)
         Request("erin")
         Assert.Equal(id, WFUsers.CurrentUser.Id)
-        Dim authentication = CType(DrataVia.Library.Settings.ProgramConfiguration.GetSection("system.web/authentication"), System.Web.Configuration.AuthenticationSection)
-        authentication.Mode = System.Web.Configuration.AuthenticationMode.Windows
+        UseWindowsAuthentication(True)
         Try
             Request("DOM\erin")
             Assert.Equal(id, WFUsers.CurrentUser.Id)
         Finally
-            authentication.Mode = System.Web.Configuration.AuthenticationMode.Forms
+            UseWindowsAuthentication(False)
         End Try
     End Sub
 

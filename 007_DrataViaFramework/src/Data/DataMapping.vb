@@ -175,10 +175,11 @@ Namespace Data
         End Function
 
         ''' <summary>
-        ''' Every item of a type, in key order.
+        ''' The items of a type, a page of them when MaximumRows is set.
         ''' </summary>
-        Public Shared Function ListAllItems(ByVal ItemType As Type, Optional ByVal SessionName As String = "") As ArrayList
-            Return ListItems(ItemType, SessionName)
+        Public Shared Function ListAllItems(ByVal ItemType As Type, Optional ByVal SessionName As String = "", Optional ByVal FullLoad As Boolean = False, _
+                                            Optional ByVal SortFields As IList = Nothing, Optional ByVal MaximumRows As Integer = 0, Optional ByVal StartRowIndex As Integer = 0) As ArrayList
+            Return ListItems(ItemType, SessionName, FullLoad, SortFields, Nothing, Nothing, MaximumRows, StartRowIndex)
         End Function
 
 #End Region
@@ -349,8 +350,8 @@ Namespace Data
             Target = If(Nullable.GetUnderlyingType(Target), Target)
             If Target.IsEnum Then Return [Enum].ToObject(Target, Convert.ToInt32(Value))
             If Target Is GetType(Byte()) OrElse Target.IsInstanceOfType(Value) Then Return Value
-            If Target Is GetType(DateTime) AndAlso TypeOf Value Is String Then Return DateTime.Parse(CStr(Value), Globalization.CultureInfo.InvariantCulture)
-            Return Convert.ChangeType(Value, Target, Globalization.CultureInfo.InvariantCulture)
+            If Target Is GetType(DateTime) AndAlso TypeOf Value Is String Then Return DateTime.Parse(CStr(Value), System.Globalization.CultureInfo.InvariantCulture)
+            Return Convert.ChangeType(Value, Target, System.Globalization.CultureInfo.InvariantCulture)
         End Function
 
         ''' <summary>

@@ -12,3 +12,7 @@ CREATE TABLE RoleGroups (Id INTEGER PRIMARY KEY AUTOINCREMENT, Name TEXT, Descri
 CREATE TABLE Roles_Users (RolesId INTEGER, UsersId INTEGER);
 CREATE TABLE RoleGroups_Users (RoleGroupsId INTEGER, UsersId INTEGER);
 CREATE TABLE RoleGroups_Roles (RoleGroupsId INTEGER, RolesId INTEGER);
+CREATE TABLE Memberships (UserId INTEGER PRIMARY KEY, Password TEXT, PwdType TEXT, PwdQuestion TEXT, PwdAnswer TEXT,
+  IsApproved BOOLEAN, IsLockedout BOOLEAN, FailedPwdCount INTEGER, FailedPwdDate DATETIME, FailedAnswerCount INTEGER,
+  FailedAnswerDate DATETIME, CreateDate DATETIME, LastLoginDate DATETIME, LastActivityDate DATETIME,
+  LastPwdChange DATETIME, LastLockedOutDate DATETIME);
