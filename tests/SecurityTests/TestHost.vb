@@ -12,8 +12,8 @@ Public MustInherit Class TestHost
     Protected Sub New()
         HttpContext.Current = Nothing
         If _databases = 0 Then
-            ' The providers, the host's Roles and the cache's first insert read their sections
-            ' outside a hand-made request context, as they do in a program.
+            ' The providers, the host's Roles and Membership and the cache's first insert read
+            ' their sections outside a hand-made request context, as they do in a program.
             System.Web.Security.Roles.Enabled.ToString()
             System.Web.Security.Membership.Provider.ToString()
             DrataVia.User.WFUsers.GetUserObject()

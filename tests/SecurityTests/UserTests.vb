@@ -137,4 +137,43 @@ Public Class UserTests
         Assert.Null(DrataVia.User.Owner.GetInfo(ownerId))
     End Sub
 
+    Private Shared Function AddMember(ByVal Login As String, ByVal WinLogon As String, ByVal FullName As String, _
+                                      Optional ByVal Approved As Boolean = True, Optional ByVal Owner As Integer = -1) As Integer
+        Dim u As User = NewUser(Login)
+        u.WinLogon = WinLogon : u.FullName = FullName : u.Owner = New DrataVia.ValueObjects.Owner(Owner, "")
+        Dim id As Integer = WFUsers.AddUser(u)
+        Dim status As System.Web.Security.MembershipCreateStatus
+        System.Web.Security.Membership.CreateUser(Login, "secret-1", u.Email, "q", "a", Approved, status)
+        Return id
+    End Function
+
+    Private Shared Function Logins(ByVal Users As IList) As String()
+        Return Users.Cast(Of User).Select(Function(u) u.Login).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub U3_FindUsers()
+        AddMember("yan", "DOM\yan", "Big Anna")
+        AddMember("zed", "anna2", "Zed")
+        AddMember("anna", "DOM\anna", "First")
+        AddMember("annie", "DOM\annie", "Not approved", Approved:=False)
+        Assert.Equal(New String() {"anna", "zed", "yan"}, Logins(WFUsers.FindUsers("ann")))
+        Assert.Equal(New String() {"anna", "zed"}, Logins(WFUsers.FindUsers("ann", 2)))
+        Assert.Equal(4 - 1, WFUsers.FindUsers("").Count)
+    End Sub
+
+    <Fact>
+    Public Sub U3_FindUsersOfAnOwner()
+        Dim acme As Integer = DrataVia.User.Owner.Create(New DrataVia.ValueObjects.Owner With {.Name = "Acme"})
+        AddMember("anna", "DOM\anna", "Global user")
+        AddMember("annx", "DOM\annx", "Acme user", Owner:=acme)
+        SetSetting("WFFramework.EncapsulateOwner", "true")
+        Try
+            Assert.Equal(New String() {"annx"}, Logins(WFUsers.FindUsers("ann", Owner:=acme, IncludeGlobal:=False)))
+            Assert.Equal(New String() {"anna", "annx"}, Logins(WFUsers.FindUsers("ann", Owner:=acme)))
+        Finally
+            SetSetting("WFFramework.EncapsulateOwner", Nothing)
+        End Try
+    End Sub
+
 End Class
