@@ -240,6 +240,10 @@ Public Class ADImport : Implements IDisposable
                 Dim user = ToUser(aduser, fields, configuration)
                 ' Contains relies on ADImportedUser's Equals to skip duplicates.
                 If user IsNot Nothing AndAlso Not result.Contains(user) Then result.Add(user)
+                If result.Count >= maxItems Then
+                    LogMessage("ListADUsers", String.Format("Maximum licensed users [{0}] reached!!", maxItems))
+                    Exit For
+                End If
 
             Next
 

@@ -39,6 +39,13 @@ Namespace Library
             End Using
         End Function
 
+        ''' <summary>
+        ''' Decrypts connection details, such as "UserName=...|UserPWD=..." for an AD provider.
+        ''' </summary>
+        Public Shared Function DecConnection(ByVal Text As String) As String
+            Return Decrypt(Text)
+        End Function
+
     End Class
 
     ''' <summary>
