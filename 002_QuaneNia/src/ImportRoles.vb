@@ -51,8 +51,7 @@ Public Module ImportRoles
     ''' <param name="settings"></param>
     Public Sub ImportRoles(provider As ADProvider, settings As ImportConfig)
 
-        ' The whole role import is gated by the ImportUsers setting.
-        If Not settings.ImportUsers Then
+        If Not settings.ImportRoles Then
             LogMessage("ImportRoles", "Import Roles method is disabled!")
             Return
         End If
@@ -197,11 +196,11 @@ Public Module ImportRoles
         For Each updateRole In roles
             Try
                 'Get Lorvavex Role
-                Dim zRole As DrataVia.Objects.Interfaces.IRole = RoleManagement.GetRole(updateRole.LorvavexRole.Id)
+                Dim zRole As DrataVia.Objects.Interfaces.IRole = DrataVia.Role.WFRoles.GetRole(updateRole.LorvavexRole.Id)
                 'Enable Role
                 If Not zRole.Enabled Then
                     zRole.Enabled = True
-                    RoleManagement.UpdateRole(zRole)
+                    DrataVia.Role.WFRoles.UpdateRole(zRole)
                     LogMessage("UpdateRoles", String.Format("Role {0} [{1}] enabled.", zRole.Name, zRole.Id))
                 End If
                 'Update role users if UpdateRoleUsers setting is enabled
@@ -233,10 +232,10 @@ Public Module ImportRoles
         For Each zRole In roles
             Try
                 'Get Lorvavex Role
-                Dim lorvavexRole As IRole = RoleManagement.GetRole(zRole.Id)
+                Dim lorvavexRole As IRole = DrataVia.Role.WFRoles.GetRole(zRole.Id)
                 'Disable the role
                 lorvavexRole.Enabled = False
-                RoleManagement.UpdateRole(lorvavexRole)
+                DrataVia.Role.WFRoles.UpdateRole(lorvavexRole)
                 'Remove all users from the role
                 RemoveUsersFromRole(zRole.Id)
                 LogMessage("DisableRoles", String.Format("Role {0} [{1}] disabled. All users removed from role.", lorvavexRole.Name, lorvavexRole.Id))
@@ -259,12 +258,10 @@ Public Module ImportRoles
     Public Sub RemoveUsersFromRole(roleId As Integer)
 
         'Get role and enumerate users
-        Dim colSortCriteria As New List(Of String)
-        colSortCriteria.Add("Users(0).Id")
-        Dim role As IRole = RoleManagement.GetRole(roleId, colSortCriteria)
+        Dim role As IRole = DrataVia.Role.WFRoles.GetRole(roleId, True)
         'If users are in the role, remove them 
         If role.Users IsNot Nothing AndAlso role.Users.Count > 0 Then
-            RoleManagement.RemoveUsersFromRole(roleId, (From u In role.Users Select u.Id).ToList())
+            DrataVia.Role.WFRoles.RemoveUsersFromRole(roleId, (From u In role.Users Select u.Id).ToArray())
         End If
     End Sub
 
@@ -272,7 +269,7 @@ Public Module ImportRoles
         Dim roleUserIds As New List(Of Integer)
         'Get users and add them to role 
         For Each winlogon In winlogons
-            Dim user As User = UserManager.FindUser("WinLogon", winlogon)
+            Dim user As DrataVia.ValueObjects.UserBase = DrataVia.User.UserBase.FindUser("WinLogon", winlogon)
             'If a user is found add it to role 
             If user IsNot Nothing AndAlso user.Id > 0 AndAlso Not roleUserIds.Contains(user.Id) Then
                 roleUserIds.Add(user.id)
@@ -284,15 +281,13 @@ Public Module ImportRoles
         Next
         'Add users to the role
         If roleUserIds.Count > 0 Then
-            RoleManagement.AppendUsersToRole(roleId, roleUserIds)
+            DrataVia.Role.WFRoles.AppendUsersToRole(roleId, roleUserIds.ToArray())
             LogMessage("AddUsersToRole", String.Format("{0} users added to role {1}.", roleUserIds.Count, roleId))
         End If
     End Sub
     Public Sub UpdateUsersToRole(roleId As Integer, rolename As String, winlogons As IEnumerable(Of String))
         'Get role and enumerate users
-        Dim colSortCriteria As New List(Of String)
-        colSortCriteria.Add("Users(0).Id")
-        Dim role As IRole = RoleManagement.GetRole(roleId, colSortCriteria)
+        Dim role As IRole = DrataVia.Role.WFRoles.GetRole(roleId, True)
         Dim rolesToRemove As New List(Of Integer)
         ' Every current member starts as a candidate for removal. Each AD user who is already a
         ' member is struck off, and whoever is left is removed. Example: members {1,2,3}, AD
@@ -301,7 +296,7 @@ Public Module ImportRoles
         Dim rolesToAdd As New List(Of Integer)
         'Get users and add them to the users to add list if they are not already added
         For Each winlogon In winlogons
-            Dim user As User = UserManager.FindUser("WinLogon", winlogon)
+            Dim user As DrataVia.ValueObjects.UserBase = DrataVia.User.UserBase.FindUser("WinLogon", winlogon)
             'If a user is found and it isn't in the existing role users list, add it to role 
             If user IsNot Nothing AndAlso user.id > 0 AndAlso Not rolesToAdd.Contains(user.id) Then
                 'If user is already in role, remove it from the users to remove list and log
@@ -319,12 +314,12 @@ Public Module ImportRoles
         'Add users to the role
         If rolesToAdd.Count > 0 Then
             ' Users are appended before the extra ones are removed.
-            RoleManagement.AppendUsersToRole(roleId, rolesToAdd)
+            DrataVia.Role.WFRoles.AppendUsersToRole(roleId, rolesToAdd.ToArray())
             LogMessage("UpdateUsersToRole", String.Format("{0} users added to role {1}.", rolesToAdd.Count, roleId))
         End If
         'Remove extra users from the role
         If rolesToRemove.Count > 0 Then
-            RoleManagement.RemoveUsersFromRole(roleId, rolesToRemove)
+            DrataVia.Role.WFRoles.RemoveUsersFromRole(roleId, rolesToRemove.ToArray())
             LogMessage("UpdateUsersToRole", String.Format("{0} users removed from role {1}.", rolesToRemove.Count, roleId))
         End If
 

@@ -6,6 +6,11 @@ Namespace Library
     ''' </summary>
     Public Class CacheManagement
 
+        Public Enum CacheType
+            None
+            Application
+        End Enum
+
         Public Shared Function GetFromCache(ByVal Key As String) As Object
             Return System.Web.HttpRuntime.Cache(Key)
         End Function

@@ -40,6 +40,20 @@ Namespace Objects
         Public Property Owner As Integer
     End Class
 
+    Namespace Interfaces
+
+        ''' <summary>
+        ''' A role as WFRoles gives it, with its members.
+        ''' </summary>
+        Public Interface IRole
+            Property Id As Integer
+            Property Name As String
+            Property Enabled As Boolean
+            Property Users As List(Of ValueObjects.UserBase)
+        End Interface
+
+    End Namespace
+
 End Namespace
 
 Namespace WFPortal.ValueObjects
