@@ -196,7 +196,7 @@ Public Module ImportRoles
         For Each updateRole In roles
             Try
                 'Get Lorvavex Role
-                Dim zRole As DrataVia.Objects.Interfaces.IRole = DrataVia.Role.WFRoles.GetRole(updateRole.LorvavexRole.Id)
+                Dim zRole As DrataVia.ValueObjects.Role = DrataVia.Role.WFRoles.GetRole(updateRole.LorvavexRole.Id)
                 'Enable Role
                 If Not zRole.Enabled Then
                     zRole.Enabled = True
@@ -232,7 +232,7 @@ Public Module ImportRoles
         For Each zRole In roles
             Try
                 'Get Lorvavex Role
-                Dim lorvavexRole As IRole = DrataVia.Role.WFRoles.GetRole(zRole.Id)
+                Dim lorvavexRole As DrataVia.ValueObjects.Role = DrataVia.Role.WFRoles.GetRole(zRole.Id)
                 'Disable the role
                 lorvavexRole.Enabled = False
                 DrataVia.Role.WFRoles.UpdateRole(lorvavexRole)
@@ -258,7 +258,7 @@ Public Module ImportRoles
     Public Sub RemoveUsersFromRole(roleId As Integer)
 
         'Get role and enumerate users
-        Dim role As IRole = DrataVia.Role.WFRoles.GetRole(roleId, True)
+        Dim role As DrataVia.ValueObjects.Role = DrataVia.Role.WFRoles.GetRole(roleId, True)
         'If users are in the role, remove them 
         If role.Users IsNot Nothing AndAlso role.Users.Count > 0 Then
             DrataVia.Role.WFRoles.RemoveUsersFromRole(roleId, (From u In role.Users Select u.Id).ToArray())
@@ -287,7 +287,7 @@ Public Module ImportRoles
     End Sub
     Public Sub UpdateUsersToRole(roleId As Integer, rolename As String, winlogons As IEnumerable(Of String))
         'Get role and enumerate users
-        Dim role As IRole = DrataVia.Role.WFRoles.GetRole(roleId, True)
+        Dim role As DrataVia.ValueObjects.Role = DrataVia.Role.WFRoles.GetRole(roleId, True)
         Dim rolesToRemove As New List(Of Integer)
         ' Every current member starts as a candidate for removal. Each AD user who is already a
         ' member is struck off, and whoever is left is removed. Example: members {1,2,3}, AD

@@ -152,12 +152,12 @@ Namespace Data
         ''' <summary>
         ''' Loads the first item that has all the given property values.
         ''' </summary>
-        Public Shared Sub FindItem(ByRef Item As Object, ByVal PropertyValues As IDictionary(Of String, Object), _
+        Public Shared Sub FindItem(ByRef Item As Object, ByVal PropertyValues As IDictionary, _
                                    Optional ByVal SessionName As String = "", Optional ByVal FullLoad As Boolean = False, Optional ByVal Detached As Boolean = False)
             Dim map As ClassMap = MapOf(Item.GetType())
             Dim filters As New List(Of IFilter)
-            For Each pair As KeyValuePair(Of String, Object) In PropertyValues
-                filters.Add(Expressions.CreateFilter(pair.Key, IListFilter.CompareType.Equal, pair.Value))
+            For Each pair As DictionaryEntry In PropertyValues
+                filters.Add(Expressions.CreateFilter(CStr(pair.Key), IListFilter.CompareType.Equal, pair.Value))
             Next
             Dim found As Object = Run(map.Type, SessionName, Function(conn) Load(conn, map, filters))
             If found IsNot Nothing Then Item = found
@@ -304,6 +304,10 @@ Namespace Data
 
 #Region "SQL"
 
+        Private Shared Function Quote(ByVal Name As String) As String
+            Return """" & Name & """"
+        End Function
+
         Private Shared Function Command(ByVal conn As SqliteConnection, ByVal Sql As String, ByVal Parameters As IList(Of Object)) As SqliteCommand
             Dim cmd As SqliteCommand = conn.CreateCommand()
             cmd.CommandText = Sql
@@ -361,7 +365,7 @@ Namespace Data
             Dim result As New List(Of String)
             If Filters Is Nothing Then Return result
             For Each f As IFilter In Filters
-                Dim column As String = TableAlias & "." & ColumnOf(map, f.PropertyName)
+                Dim column As String = TableAlias & "." & Quote(ColumnOf(map, f.PropertyName))
                 Dim value As Object = f.Value
                 Select Case f.Compare
                     Case IListFilter.CompareType.In, IListFilter.CompareType.NotIn
@@ -410,7 +414,7 @@ Namespace Data
             Dim order As New List(Of String)
             If SortFields IsNot Nothing Then
                 For Each s As ISortCriteria In SortFields
-                    order.Add("t." & ColumnOf(map, s.PropertyName) & If(s.Ascending, " ASC", " DESC"))
+                    order.Add("t." & Quote(ColumnOf(map, s.PropertyName)) & If(s.Ascending, " ASC", " DESC"))
                 Next
             End If
             order.Add("t." & map.KeyColumn)
@@ -456,8 +460,9 @@ Namespace Data
         End Function
 
         ''' <summary>
-        ''' Builds an item from its row. Depth 0 loads its collections and references, depth 1
-        ''' its references only.
+        ''' Builds an item from its row with its references, and their references, four levels
+        ''' down. Depth 0, the item asked for, also gets its collections, whose members come
+        ''' without theirs.
         ''' </summary>
         Private Shared Function Materialize(ByVal conn As SqliteConnection, ByVal map As ClassMap, ByVal row As Dictionary(Of String, Object), ByVal Depth As Integer) As Object
             Dim item As Object = Activator.CreateInstance(map.Type)
@@ -466,12 +471,12 @@ Namespace Data
                     pair.Value.SetValue(item, ConvertValue(row(pair.Key), pair.Value.PropertyType), Nothing)
                 End If
             Next
-            If Depth < 2 Then
+            If Depth < 4 Then
                 For Each r As PropertyInfo In map.References
                     If row.ContainsKey(r.Name & "Id") AndAlso row(r.Name & "Id") IsNot DBNull.Value Then
                         Dim refMap As ClassMap = MapOf(r.PropertyType)
                         Dim rows = Query(conn, String.Format("SELECT * FROM {0} WHERE {1} = @p0", refMap.Table, refMap.KeyColumn), New Object() {row(r.Name & "Id")})
-                        If rows.Count > 0 Then r.SetValue(item, Materialize(conn, refMap, rows(0), 2), Nothing)
+                        If rows.Count > 0 Then r.SetValue(item, Materialize(conn, refMap, rows(0), Depth + 1), Nothing)
                     End If
                 Next
             End If
@@ -519,7 +524,7 @@ Namespace Data
             For i As Integer = 0 To columns.Count - 1
                 names.Add("@p" & i)
             Next
-            Execute(conn, String.Format("INSERT INTO {0} ({1}) VALUES ({2})", map.Table, String.Join(",", columns.Keys), String.Join(",", names)), columns.Values.ToList())
+            Execute(conn, String.Format("INSERT INTO {0} ({1}) VALUES ({2})", map.Table, String.Join(",", columns.Keys.Select(AddressOf Quote)), String.Join(",", names)), columns.Values.ToList())
             If map.Identity Then map.Key.SetValue(Item, ConvertValue(Scalar(conn, "SELECT last_insert_rowid()"), map.Key.PropertyType), Nothing)
             SaveLinks(conn, map, Item)
             Return True
@@ -529,7 +534,7 @@ Namespace Data
             Dim columns As Dictionary(Of String, Object) = Values(conn, map, Item)
             Dim sets As New List(Of String)
             For Each name As String In columns.Keys
-                sets.Add(name & " = @p" & sets.Count)
+                sets.Add(Quote(name) & " = @p" & sets.Count)
             Next
             Dim parameters As List(Of Object) = columns.Values.ToList()
             parameters.Add(map.Key.GetValue(Item, Nothing))

@@ -18,3 +18,16 @@ CREATE TABLE Memberships (UserId INTEGER PRIMARY KEY, Password TEXT, PwdType TEX
   IsApproved BOOLEAN, IsLockedout BOOLEAN, FailedPwdCount INTEGER, FailedPwdDate DATETIME, FailedAnswerCount INTEGER,
   FailedAnswerDate DATETIME, CreateDate DATETIME, LastLoginDate DATETIME, LastActivityDate DATETIME,
   LastPwdChange DATETIME, LastLockedOutDate DATETIME);
+CREATE TABLE Menus (Id INTEGER PRIMARY KEY AUTOINCREMENT, MenuAlias TEXT, Readers TEXT, Editors TEXT, Languages TEXT,
+  DefaultStyleId INTEGER, OwnerId INTEGER);
+CREATE TABLE MenuItems (Id INTEGER PRIMARY KEY AUTOINCREMENT, Name TEXT, NameKey TEXT, Language TEXT, Hierarchy TEXT,
+  Url TEXT, Target TEXT, Image TEXT, Statusbar TEXT, Readers TEXT, LocalOnly BOOLEAN, SystemMenu BOOLEAN, ParentMenuId INTEGER);
+CREATE TABLE MenuStyles (Id INTEGER PRIMARY KEY AUTOINCREMENT, StyleAlias TEXT, OpenOnClick BOOLEAN,
+  RootPatternId INTEGER, SubPatternId INTEGER, SelPatternId INTEGER);
+CREATE TABLE MenuPatterns (Id INTEGER PRIMARY KEY AUTOINCREMENT, Name TEXT, Alignment TEXT, Orientation TEXT, Top INTEGER,
+  "Left" INTEGER, Width INTEGER, Height INTEGER, Padding INTEGER, BdColor TEXT, BdWidth INTEGER, FntBold TEXT,
+  FntDecoration TEXT, FntName TEXT, FntSize TEXT, FntStyle TEXT, OfBdColor TEXT, OfBgColor TEXT, OfBgImage TEXT,
+  OfFnColor TEXT, OnBdColor TEXT, OnBgColor TEXT, OnBgImage TEXT, OnFnColor TEXT, SeparatorColor TEXT,
+  SeparatorPadding INTEGER, SeparatorSize INTEGER, SubImage TEXT, SubImagePadding INTEGER, SubImagePosition TEXT,
+  Transition TEXT);
+CREATE TABLE MenuTranslations (Id INTEGER PRIMARY KEY AUTOINCREMENT, NameKey TEXT, Language TEXT, Message TEXT);

@@ -47,6 +47,25 @@ Namespace Library
         End Property
 
         ''' <summary>
+        ''' The name of the culture the request runs in.
+        ''' </summary>
+        Public Shared ReadOnly Property currentCulture() As String
+            Get
+                Return Threading.Thread.CurrentThread.CurrentCulture.Name
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The request's application path without its closing "/", "" at the site's root.
+        ''' </summary>
+        Public Shared ReadOnly Property AppPath() As String
+            Get
+                If System.Web.HttpContext.Current Is Nothing Then Return ""
+                Return If(System.Web.HttpContext.Current.Request.ApplicationPath, "").TrimEnd("/"c)
+            End Get
+        End Property
+
+        ''' <summary>
         ''' Whether users are kept apart by their owner (WFFramework.EncapsulateOwner).
         ''' </summary>
         Public Shared ReadOnly Property EncapsulateOwner() As Boolean

@@ -28,16 +28,15 @@ Namespace ValueObjects
 
     <Serializable>
     Public Class Role
-        Implements Objects.Interfaces.IRole
-        Public Property Id As Integer Implements Objects.Interfaces.IRole.Id
+        Public Property Id As Integer
         Public Property Guid As String = ""
-        Public Property Name As String = "" Implements Objects.Interfaces.IRole.Name
+        Public Property Name As String = ""
         Public Property Description As String = ""
-        Public Property Enabled As Boolean Implements Objects.Interfaces.IRole.Enabled
+        Public Property Enabled As Boolean
         Public Property SystemRole As Boolean
         Public Property WinRole As Boolean
         Public Property Owner As Owner
-        Public Property Users As List(Of UserBase) Implements Objects.Interfaces.IRole.Users
+        Public Property Users As List(Of UserBase)
         Public Property RoleGroups As List(Of RoleGroup)
 
         Public Overrides Function Equals(ByVal obj As Object) As Boolean

@@ -1,6 +1,8 @@
 Imports DrataVia.DataMapper.DMPAttributes
 
-Namespace Objects
+' Kept beside the AD reader: in the framework, the namespace DrataVia.Objects would hide the class
+' DrataVia.Library.Objects from the menus, which call it as Objects.
+Namespace Global.DrataVia.Objects
 
     ''' <summary>
     ''' The portal's user record as the AD import reads and writes it: a row of the users table
@@ -40,23 +42,9 @@ Namespace Objects
         Public Property Owner As Integer
     End Class
 
-    Namespace Interfaces
-
-        ''' <summary>
-        ''' A role as WFRoles gives it, with its members.
-        ''' </summary>
-        Public Interface IRole
-            Property Id As Integer
-            Property Name As String
-            Property Enabled As Boolean
-            Property Users As List(Of ValueObjects.UserBase)
-        End Interface
-
-    End Namespace
-
 End Namespace
 
-Namespace WFPortal.ValueObjects
+Namespace Global.DrataVia.WFPortal.ValueObjects
 
     ''' <summary>
     ''' What the portal keeps of a user beyond its user record, keyed by the user's Id.
