@@ -1,15 +1,20 @@
 #!/usr/bin/env bash
 # Starts the stand-in for Active Directory: Debian's slapd with ad.schema and sample.ldif, on
 # ldap://127.0.0.1:389 and ldaps://127.0.0.1:636 with a self-signed certificate that it makes
-# ($DIRECTORY_RUN/cert.pem, added to Mono's trust store for this user). Anonymous clients see only
+# ($DIRECTORY_RUN/cert.pem, made once and added to Mono's trust store for this user). Anonymous clients see only
 # the account names, as a bind needs them. Any slapd running is stopped.
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 run=${DIRECTORY_RUN:-/tmp/security-directory}
 pkill -x slapd 2>/dev/null && sleep 1 || true
-rm -rf "$run" && mkdir -p "$run/data"
-openssl req -x509 -newkey rsa:2048 -nodes -days 30 -subj /CN=127.0.0.1 -addext subjectAltName=IP:127.0.0.1 \
-  -keyout "$run/key.pem" -out "$run/cert.pem" 2>/dev/null
+rm -rf "$run/data" && mkdir -p "$run/data"
+if [ ! -f "$run/cert.pem" ]; then
+  openssl req -x509 -newkey rsa:2048 -nodes -days 30 -subj /CN=127.0.0.1 -addext subjectAltName=IP:127.0.0.1 \
+    -keyout "$run/key.pem" -out "$run/cert.pem" 2>/dev/null
+  # A certificate of the same subject left in the store would take the new one's file with it.
+  rm -f "$HOME/.config/.mono/new-certs/Trust/$(openssl x509 -hash -noout -in "$run/cert.pem").0"
+  cert-sync --user "$run/cert.pem" >/dev/null
+fi
 cat > "$run/slapd.conf" <<CONF
 include /etc/ldap/schema/core.schema
 include /etc/ldap/schema/cosine.schema
@@ -28,7 +33,6 @@ database mdb
 suffix "DC=corp,DC=local"
 directory $run/data
 CONF
-cert-sync --user "$run/cert.pem" >/dev/null
 slapadd -q -f "$run/slapd.conf" -l "$here/sample.ldif"
 slapd -f "$run/slapd.conf" -h "ldap://127.0.0.1:389/ ldaps://127.0.0.1:636/"
 for _ in $(seq 50); do
