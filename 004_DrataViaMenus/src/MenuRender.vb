@@ -197,7 +197,7 @@ Public Class MenuRender
         Events.Raise(EventTypes.Debug, "RenderMenuXML", "MenuScriptStarted", EventCodes.MENU_SCRIPT_STARTED, Nothing)
         Dim Visible As Boolean
         Dim thisMenu As Menu = Configuration.GetMenuConfigbyAlias(MenuAlias, "", True)
-        If String.IsNullOrEmpty(MenuAlias) OrElse thisMenu.Id < 1 Then
+        If String.IsNullOrEmpty(MenuAlias) OrElse thisMenu Is Nothing OrElse thisMenu.Id < 1 Then
             Events.Raise(EventTypes.Debug, "RenderMenuXML", "MenuScriptAborted", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Events.Raise(EventTypes.Error, "RenderMenuXML", "Menu Configuration not found", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return ""
@@ -324,7 +324,7 @@ Public Class MenuRender
         Else
             thisMenu = Configuration.GetMenuConfigbyAlias(MenuAlias, "", True)
         End If
-        If String.IsNullOrEmpty(MenuAlias) OrElse thisMenu.Id < 1 Then
+        If String.IsNullOrEmpty(MenuAlias) OrElse thisMenu Is Nothing OrElse thisMenu.Id < 1 Then
             Events.Raise(EventTypes.Debug, "GetMenuObjects", "MenuScriptAborted", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Events.Raise(EventTypes.Error, "GetMenuObjects", "Menu Configuration not found", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return MenuListObjects  ' Returns empty List
@@ -445,7 +445,7 @@ Public Class MenuRender
         Dim MenuListObjects As New List(Of MenuItem)
         Events.Raise(EventTypes.Debug, "GetMenuObjects", "MenuScriptStarted", EventCodes.MENU_SCRIPT_STARTED, Nothing)
         Dim thisMenu As Menu = Configuration.GetMenuConfigbyAlias(MenuAlias, "", True)
-        If String.IsNullOrEmpty(MenuAlias) OrElse thisMenu.Id < 1 Then
+        If String.IsNullOrEmpty(MenuAlias) OrElse thisMenu Is Nothing OrElse thisMenu.Id < 1 Then
             Events.Raise(EventTypes.Debug, "GetMenuObjects", "MenuScriptAborted", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Events.Raise(EventTypes.Error, "GetMenuObjects", "Menu Configuration not found", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return MenuListObjects  ' Returns empty List
@@ -511,7 +511,7 @@ Public Class MenuRender
         Events.Raise(EventTypes.Debug, "RenderMenuULLI", "MenuScriptStarted", EventCodes.MENU_SCRIPT_STARTED, Nothing)
         Dim thisMenu As Menu = Configuration.GetMenuConfigbyAlias(MenuAlias, "", True)
         If String.IsNullOrEmpty(DivName) Then DivName = MenuAlias
-        If String.IsNullOrEmpty(MenuAlias) OrElse thisMenu.Id < 1 Then
+        If String.IsNullOrEmpty(MenuAlias) OrElse thisMenu Is Nothing OrElse thisMenu.Id < 1 Then
             Events.Raise(EventTypes.Debug, "RenderMenuULLI", "MenuScriptAborted", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Events.Raise(EventTypes.Error, "RenderMenuULLI", "Menu Configuration not found", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return ""
