@@ -17,6 +17,7 @@ Public Class MenuTests
         Dim patterns As New List(Of MenuPattern)
         For Each name As String In New String() {"Root", "Sub", "Sel"}
             Dim pattern As New MenuPattern With {.Name = name & " pattern", .Orientation = "horizontal", .Height = 20, .BdColor = "#000000", .OnBgColor = "#ff0000"}
+            If name = "Sel" Then pattern.OfBgColor = "#00ff00"
             Style.Patterns.AddMenuPattern(pattern)
             patterns.Add(pattern)
         Next
@@ -103,6 +104,7 @@ Public Class MenuTests
         blue.OpenOnClick = True
         Assert.True(Style.UpdateMenuStyle(blue))
         Assert.True(Style.GetMenuStyle(blue.Id).OpenOnClick)
+        Assert.True(Configuration.GetMenuConfigbyAlias("main").DefaultStyle.OpenOnClick)
         Dim spare As Integer = Style.AddMenuStyle(New MenuStyle With {.StyleAlias = "spare", .RootPattern = blue.RootPattern, .SubPattern = blue.SubPattern, .SelPattern = blue.SelPattern})
         Assert.False(Style.IsInUse(spare))
         Assert.Equal(2, Style.ListMenuStyle().Count)
@@ -169,11 +171,14 @@ Public Class MenuTests
         Assert.Contains("new menuname(""main"")", script)
         Assert.Contains("Admin", script)
         Assert.Contains("NAVID=" & menu.Items(0).Id, script)
+        Assert.Contains("offbgcolor=00ff00", script)
         Assert.DoesNotContain("Local", script)
         Assert.EndsWith("montaMenus();</script></DIV>", script)
 
         Request("guest")
-        Assert.DoesNotContain("Admin", MenuRender.RenderMenuScripts("main"))
+        script = MenuRender.RenderMenuScripts("main")
+        Assert.DoesNotContain("Admin", script)
+        Assert.DoesNotContain("offbgcolor=00ff00", script)
         menu.Readers = CStr(_adminRole)
         Configuration.UpdateMenuConfig(menu)
         Assert.Equal("", MenuRender.RenderMenuScripts("main"))
