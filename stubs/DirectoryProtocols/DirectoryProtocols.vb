@@ -103,8 +103,17 @@ Namespace System.DirectoryServices.Protocols
             Return response
         End Function
 
+        ''' <summary>
+        ''' Closes the connection. Like the real class, it does not throw: Novell's Disconnect can
+        ''' fail while its reader thread is still ending, and the socket is closed by then. Over
+        ''' TLS the connection is left to the end of the program, since there the reader thread
+        ''' dies on the closed stream and takes the program with it.
+        ''' </summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            If _ldap.Connected Then _ldap.Disconnect()
+            Try
+                If _ldap.Connected AndAlso Not SessionOptions.SecureSocketLayer Then _ldap.Disconnect()
+            Catch ex As NullReferenceException
+            End Try
         End Sub
     End Class
 
