@@ -104,14 +104,25 @@ Namespace System.DirectoryServices.Protocols
         End Function
 
         ''' <summary>
+        ''' TLS connections kept open to the end of the program (see Dispose).
+        ''' </summary>
+        Private Shared ReadOnly _keptOpen As New List(Of Novell.Directory.Ldap.LdapConnection)
+
+        ''' <summary>
         ''' Closes the connection. Like the real class, it does not throw: Novell's Disconnect can
-        ''' fail while its reader thread is still ending, and the socket is closed by then. Over
-        ''' TLS the connection is left to the end of the program, since there the reader thread
-        ''' dies on the closed stream and takes the program with it.
+        ''' fail while its reader thread is still ending, and the socket is closed by then. A TLS
+        ''' connection is kept open instead: once its stream is closed, Novell's reader thread dies
+        ''' on it and takes the program with it.
         ''' </summary>
         Public Sub Dispose() Implements IDisposable.Dispose
             Try
-                If _ldap.Connected AndAlso Not SessionOptions.SecureSocketLayer Then _ldap.Disconnect()
+                If SessionOptions.SecureSocketLayer Then
+                    SyncLock _keptOpen
+                        _keptOpen.Add(_ldap)
+                    End SyncLock
+                ElseIf _ldap.Connected Then
+                    _ldap.Disconnect()
+                End If
             Catch ex As NullReferenceException
             End Try
         End Sub
