@@ -3,10 +3,10 @@ Imports DrataVia.DataMapper.DMPAttributes
 Namespace Global.DrataVia.ValueObjects
 
     ''' <summary>
-    ''' Kept beside its provider, since DrataVia.User names System.Web.Security.Membership
-    ''' while it imports DrataVia.ValueObjects.
     ''' The membership account of a user base record, keyed by its UserId. PwdType says how the
-    ''' password is kept: CLR (clear), ENC (encrypted) or HSH (hashed).
+    ''' password is kept: CLR (clear), ENC (encrypted) or HSH (hashed). It is kept beside its
+    ''' provider, since DrataVia.User names System.Web.Security.Membership while it imports
+    ''' DrataVia.ValueObjects.
     ''' </summary>
     <Serializable>
     Public Class Membership

@@ -20,6 +20,7 @@ Namespace Data
         Private Shared _connMappings As New Dictionary(Of String, String)
         Private Shared _sessions As New Dictionary(Of String, SqliteConnection)
         Private Shared _tableColumns As New Dictionary(Of String, HashSet(Of String))
+        Private Shared _prepared As New HashSet(Of String)
         Private Shared _maps As New Dictionary(Of Type, ClassMap)
 
 #Region "Connections and sessions"
@@ -50,13 +51,10 @@ Namespace Data
             Dim conn As New SqliteConnection(connString)
             conn.Open()
             SyncLock _lock
-                If Not _tableColumns.ContainsKey(connString) Then
-                    If CLng(Scalar(conn, "SELECT count(*) FROM sqlite_master WHERE type='table'")) = 0 Then
-                        Using reader As New IO.StreamReader(GetType(DataMapping).Assembly.GetManifestResourceStream("DrataVia.Data.schema.sql"))
-                            Execute(conn, reader.ReadToEnd())
-                        End Using
-                    End If
-                    _tableColumns(connString) = Nothing
+                If _prepared.Add(connString) AndAlso CLng(Scalar(conn, "SELECT count(*) FROM sqlite_master WHERE type='table'")) = 0 Then
+                    Using reader As New IO.StreamReader(GetType(DataMapping).Assembly.GetManifestResourceStream("DrataVia.Data.schema.sql"))
+                        Execute(conn, reader.ReadToEnd())
+                    End Using
                 End If
             End SyncLock
             Return conn
