@@ -176,7 +176,7 @@ Namespace System.DirectoryServices.Protocols
         End Sub
         Default Public ReadOnly Property Item(ByVal Index As Integer) As Object
             Get
-                Return Text.Encoding.UTF8.GetString(_values(Index))
+                Return Values.ElementAt(Index)
             End Get
         End Property
         Public ReadOnly Property Values As IEnumerable(Of String)

@@ -8,7 +8,6 @@ Namespace Library
 
         Public Enum CacheType
             None
-            Application
         End Enum
 
         Public Shared Function GetFromCache(ByVal Key As String) As Object
