@@ -175,7 +175,7 @@ Public Module ImportUsers
           End If
         End If
 
-        If Not updateInfo.LorvavexUser.Source.ToLower.Trim.Equals(provider.ImportAlias.ToLower.Trim) Then
+        If Not If(updateInfo.LorvavexUser.Source, String.Empty).ToLower.Trim.Equals(provider.ImportAlias.ToLower.Trim) Then
           updateInfo.LorvavexUser.Source = provider.ImportAlias
           DBContext.UpdateItem(updateInfo.LorvavexUser, Nothing)
         End If

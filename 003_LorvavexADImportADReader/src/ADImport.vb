@@ -56,35 +56,30 @@ Public Class ADImport : Implements IDisposable
                                         ldapFilter As String,
                                         attributeList() As String) As System.DirectoryServices.Protocols.SearchResponse
 
-        ' Connection state is shared by the whole process. server and distinguishedName are parsed
-        ' only on the first call, and identifier is built only once. Later calls with a different
-        ' LDAPPath still reach the first server. Only the connection itself is rebuilt after each
-        ' DisposeConnection.
+        ' Connection state is shared by the whole process. Each new connection, one after each
+        ' DisposeConnection, parses server and distinguishedName and builds identifier from the
+        ' LDAPPath of the provider that asks for it.
         If connection Is Nothing Then
 
-            If String.IsNullOrEmpty(server) Then
-                server = configuration.LDAPPath.Split(":").LastOrDefault.
-                                                            Replace("//", "").
-                                                            Split("/").FirstOrDefault
-                distinguishedName = configuration.LDAPPath.Split(":").LastOrDefault.
-                                                            Replace("//", "").
-                                                            Split("/").LastOrDefault
-                ' When the path has no "/", the first and last parts are the same host name, so an
-                ' empty base DN is passed to the search request.
-                If distinguishedName.Equals(server) Then distinguishedName = String.Empty
-            End If
+            server = configuration.LDAPPath.Split(":").LastOrDefault.
+                                                        Replace("//", "").
+                                                        Split("/").FirstOrDefault
+            distinguishedName = configuration.LDAPPath.Split(":").LastOrDefault.
+                                                        Replace("//", "").
+                                                        Split("/").LastOrDefault
+            ' When the path has no "/", the first and last parts are the same host name, so an
+            ' empty base DN is passed to the search request.
+            If distinguishedName.Equals(server) Then distinguishedName = String.Empty
 
-            If identifier Is Nothing Then
-                If configuration.LDAPPath.ToUpper.StartsWith("LDAPS://") Then
-                    ' This setting applies to the whole process and replaces any protocol list set
-                    ' before it. LDAPS uses configuration.TlsPort; the plain branch leaves the
-                    ' port to LdapDirectoryIdentifier's default.
-                    System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
-                    identifier = New System.DirectoryServices.Protocols.LdapDirectoryIdentifier(server, CInt(configuration.TlsPort))
-                    secure = True
-                Else
-                    identifier = New System.DirectoryServices.Protocols.LdapDirectoryIdentifier(server)
-                End If
+            secure = configuration.LDAPPath.ToUpper.StartsWith("LDAPS://")
+            If secure Then
+                ' This setting applies to the whole process and replaces any protocol list set
+                ' before it. LDAPS uses configuration.TlsPort; the plain branch leaves the
+                ' port to LdapDirectoryIdentifier's default.
+                System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
+                identifier = New System.DirectoryServices.Protocols.LdapDirectoryIdentifier(server, CInt(configuration.TlsPort))
+            Else
+                identifier = New System.DirectoryServices.Protocols.LdapDirectoryIdentifier(server)
             End If
 
             connection = New System.DirectoryServices.Protocols.LdapConnection(identifier)
@@ -458,8 +453,8 @@ Public Class ADImport : Implements IDisposable
             If String.IsNullOrWhiteSpace(configuration.Domain) Then
                 result.UserInfo.WinLogon = samAccountName
             Else
-                ' On Windows this gives "CORP\jdoe".
-                result.UserInfo.WinLogon = IO.Path.Combine(configuration.Domain, samAccountName)
+                ' For example "CORP\jdoe".
+                result.UserInfo.WinLogon = configuration.Domain & "\" & samAccountName
             End If
 
             If String.IsNullOrWhiteSpace(result.UserInfo.FullName) Then
@@ -487,9 +482,9 @@ Public Class ADImport : Implements IDisposable
             ' To prevent multiple users win same login to portal
             If configuration.AppendDomainToLogin Then
                 If String.IsNullOrWhiteSpace(result.UserInfo.Login) Then
-                    result.UserInfo.Login = IO.Path.Combine(configuration.Domain, samAccountName)
+                    result.UserInfo.Login = configuration.Domain & "\" & samAccountName
                 Else
-                    result.UserInfo.Login = IO.Path.Combine(configuration.Domain, result.UserInfo.Login)
+                    result.UserInfo.Login = configuration.Domain & "\" & result.UserInfo.Login
                 End If
             ElseIf configuration.AppendOUToLogin Then
                 Dim ouName = GetOUName(contentAD)
@@ -497,9 +492,9 @@ Public Class ADImport : Implements IDisposable
                     LogMessage("ToUser", String.Format("The name of the OU cannot be retrieved for {0}.", samAccountName))
                 Else
                     If String.IsNullOrWhiteSpace(result.UserInfo.Login) Then
-                        result.UserInfo.Login = IO.Path.Combine(ouName, samAccountName)
+                        result.UserInfo.Login = ouName & "\" & samAccountName
                     Else
-                        result.UserInfo.Login = IO.Path.Combine(ouName, result.UserInfo.Login)
+                        result.UserInfo.Login = ouName & "\" & result.UserInfo.Login
                     End If
                 End If
             End If
@@ -558,7 +553,7 @@ Public Class ADImport : Implements IDisposable
         ' one "=" are ignored.
         For Each part As String In contentAD.DistinguishedName.Split(",")
             Dim pair As String() = part.Split("=")
-            If pair.Length = 2 AndAlso pair(0).ToUpper = "OU" Then result = IO.Path.Combine(pair(1), result)
+            If pair.Length = 2 AndAlso pair(0).ToUpper = "OU" Then result = If(result = String.Empty, pair(1), pair(1) & "\" & result)
         Next
 
         Return result
@@ -683,7 +678,7 @@ Public Class ADImport : Implements IDisposable
                 If String.IsNullOrWhiteSpace(user) Then Continue For
                 ' Members are built as "DOMAIN\sam", the same form ToUser gives WinLogon, so role
                 ' members can be matched to imported users. Duplicates are skipped.
-                If Not String.IsNullOrWhiteSpace(configuration.Domain) Then user = System.IO.Path.Combine(configuration.Domain, user)
+                If Not String.IsNullOrWhiteSpace(configuration.Domain) Then user = configuration.Domain & "\" & user
 
                 If Not result.Contains(user) Then
                     result.Add(user)

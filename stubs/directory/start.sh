@@ -2,11 +2,15 @@
 # Starts the stand-in for Active Directory: Debian's slapd with ad.schema and sample.ldif, on
 # ldap://127.0.0.1:389 and ldaps://127.0.0.1:636 with a self-signed certificate that it makes
 # ($DIRECTORY_RUN/cert.pem, made once and added to Mono's trust store for this user). Anonymous clients see only
-# the account names, as a bind needs them. Any slapd running is stopped.
+# the account names, as a bind needs them. A stand-in that this script started before is stopped
+# through its pid file.
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 run=${DIRECTORY_RUN:-/tmp/security-directory}
-pkill -x slapd 2>/dev/null && sleep 1 || true
+pid=$(cat "$run/slapd.pid" 2>/dev/null || true)
+if [ -n "$pid" ] && kill "$pid" 2>/dev/null; then
+  for _ in $(seq 50); do kill -0 "$pid" 2>/dev/null || break; sleep 0.2; done
+fi
 rm -rf "$run/data" && mkdir -p "$run/data"
 if [ ! -f "$run/cert.pem" ]; then
   openssl req -x509 -newkey rsa:2048 -nodes -days 30 -subj /CN=127.0.0.1 -addext subjectAltName=IP:127.0.0.1 \

@@ -21,16 +21,6 @@ Public Class ADReaderTests
             New Field With {.ADProperty = "title", .LorvavexProperty = "Title"}}
     End Function
 
-    ''' <summary>
-    ''' ADImport keeps its first server for the whole process; a test of another path starts anew.
-    ''' </summary>
-    Private Shared Sub ForgetServer()
-        For Each name As String In New String() {"identifier", "server", "secure"}
-            Dim field = GetType(ADImport).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
-            field.SetValue(Nothing, If(name = "secure", CObj(False), Nothing))
-        Next
-    End Sub
-
     Private Shared Function ByLogon(ByVal Users As IEnumerable(Of ADImportedUser)) As Dictionary(Of String, ADImportedUser)
         Return Users.ToDictionary(Function(u) u.WinLogon)
     End Function
@@ -60,16 +50,16 @@ Public Class ADReaderTests
         settings.Domain = "corp.local"
         settings.AppendDomainToLogin = True
         Dim users = ByLogon(ADImport.ListADUsers(settings, UserFields(), 0))
-        Dim bruno As ADImportedUser = users(IO.Path.Combine("corp.local", "bruno"))
+        Dim bruno As ADImportedUser = users("corp.local\bruno")
         Assert.Equal("bruno@corp.local.com", bruno.UserInfo.Email)
-        Assert.Equal(IO.Path.Combine("corp.local", "bruno"), bruno.UserInfo.Login)
+        Assert.Equal("corp.local\bruno", bruno.UserInfo.Login)
 
         settings.Domain = ""
         settings.AppendDomainToLogin = False
         settings.AppendOUToLogin = True
         Dim withLogin As Fields = UserFields()
         withLogin.Add(New Field With {.ADProperty = "sAMAccountName", .LorvavexProperty = "Login"})
-        Assert.Equal(IO.Path.Combine("IT", "carla"), ByLogon(ADImport.ListADUsers(settings, withLogin, 0))("carla").UserInfo.Login)
+        Assert.Equal("IT\carla", ByLogon(ADImport.ListADUsers(settings, withLogin, 0))("carla").UserInfo.Login)
     End Sub
 
     <Fact>
@@ -98,7 +88,7 @@ Public Class ADReaderTests
         Assert.True(roles("AD_Sales Team").Enabled)
         Assert.False(roles("AD_Empty").Enabled)
         settings.Domain = "corp.local"
-        Assert.Equal(IO.Path.Combine("corp.local", "ana"), ADImport.ListRoleUsers("CN=Sales Team,OU=Sales,DC=corp,DC=local", settings).First())
+        Assert.Equal("corp.local\ana", ADImport.ListRoleUsers("CN=Sales Team,OU=Sales,DC=corp,DC=local", settings).First())
         settings.ImportRoles = False
         Assert.Empty(ADImport.ListADRoles(settings))
     End Sub
@@ -116,21 +106,18 @@ Public Class ADReaderTests
     End Sub
 
     <Fact>
-    Public Sub A4_LDAPS()
-        Dim settings As ADProvider = Provider()
-        settings.LDAPPath = "LDAPS://127.0.0.1/DC=corp,DC=local"
-        ForgetServer()
-        Try
-            Assert.Equal(3, ADImport.ListADRoles(settings).Count)
-        Finally
-            ForgetServer()
-        End Try
+    Public Sub A4_EachProviderItsOwnPathAndLDAPS()
+        Dim branch As ADProvider = Provider()
+        branch.LDAPPath = "LDAPS://127.0.0.1/OU=Sales,DC=corp,DC=local"
+        Assert.Equal(3, ADImport.ListADUsers(Provider(), UserFields(), 0).Count)
+        Assert.Equal(2, ADImport.ListADUsers(branch, UserFields(), 0).Count)
+        Assert.Equal(3, ADImport.ListADRoles(Provider()).Count)
     End Sub
 
     <Fact>
     Public Sub A5_GetOUName()
         Dim entry As New System.DirectoryServices.Protocols.SearchResultEntry("CN=Ana,OU=Sales,OU=EU,DC=corp,DC=local")
-        Assert.Equal(IO.Path.Combine("EU", "Sales"), ADImport.GetOUName(entry))
+        Assert.Equal("EU\Sales", ADImport.GetOUName(entry))
         Assert.Equal("", ADImport.GetOUName(New System.DirectoryServices.Protocols.SearchResultEntry("CN=svc,DC=corp,DC=local")))
     End Sub
 

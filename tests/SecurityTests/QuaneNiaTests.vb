@@ -55,7 +55,7 @@ Public Class QuaneNiaTests
     Public Sub Q2_ImportUsers()
         UseWindowsAuthentication(True)
         Try
-            Dim ana As ImportUser = AddPortalUser("ana", "", True)
+            Dim ana As ImportUser = AddPortalUser("ana", Nothing, True)
             Dim old As ImportUser = AddPortalUser("old", "CORP", True)
             ImportUsers.ImportUsers(ADReaderTests.Provider(), Settings)
 
