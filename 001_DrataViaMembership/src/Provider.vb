@@ -359,7 +359,7 @@ Public Class Provider
                 Membership = New ValueObjects.Membership
                 DataMapping.GetItem(Membership, uinfo.Id, "", False, False)
 
-                If Membership.UserId > 0 Then
+                If Membership IsNot Nothing AndAlso Membership.UserId > 0 Then
                     col.Add(Membership)
                 End If
             Next
@@ -605,14 +605,13 @@ Public Class Provider
 
         Try
             DataMapping.AddItem(MembershipInfo, "")
+            retCode = MembershipCreateStatus.Success
         Catch ex As Exception
             'The only exception to this case is if the username is not unique, 
             'which has been handled by the LoadMembership() Routine
             Events.Raise(EventTypes.Error, "Membership Provider", ex.ToString(), EventCodes.Membership, ex)
             retCode = MembershipCreateStatus.ProviderError
         End Try
-
-        retCode = MembershipCreateStatus.Success
 
         Return GetUser(username, False)
     End Function

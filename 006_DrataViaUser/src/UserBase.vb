@@ -226,6 +226,7 @@ Public Class BaseUserBaseProvider
     If _currentUserBase Is Nothing Then
       _currentUserBase = New ValueObjects.UserBase
       DataMapping.GetItem(_currentUserBase, UserId, "", FullRetrieve, False)
+      If _currentUserBase Is Nothing Then Return New ValueObjects.UserBase
 
 
       'Save to Cache

@@ -40,6 +40,8 @@ Public Class MembershipTests
         Assert.Equal(MembershipCreateStatus.Success, status)
         Assert.Equal(baseId, Membership.GetUser("bob").ProviderUserKey)
         Assert.Equal("bob@example.org", DrataVia.User.UserBase.GetUser(baseId).Email)
+        Membership.Provider.CreateUser("bo", "secret-bo", "bo@example.org", "q", "a", True, baseId, status)
+        Assert.Equal(MembershipCreateStatus.ProviderError, status)
     End Sub
 
     <Fact>
@@ -136,6 +138,7 @@ Public Class MembershipTests
         Dim user As MembershipUser = Membership.GetUser("ivy")
         Assert.Equal("ivy", Membership.GetUser(user.ProviderUserKey).UserName)
         Assert.Null(Membership.GetUser("nobody"))
+        Assert.Null(Membership.GetUser(99999))
         user.Email = "ivy@example.com"
         user.IsApproved = False
         Membership.UpdateUser(user)
@@ -172,6 +175,7 @@ Public Class MembershipTests
         Assert.True(Membership.DeleteUser("kim", False))
         Assert.Null(Membership.GetUser("kim"))
         Assert.True(DrataVia.User.UserBase.GetUserbyLogin("kim").Id > 0)
+        Assert.Equal("kit", Membership.FindUsersByName("ki").Cast(Of MembershipUser).Single().UserName)
         Assert.True(Membership.DeleteUser("kit", True))
         Assert.Equal(0, DrataVia.User.UserBase.GetUserbyLogin("kit").Id)
         Assert.False(Membership.DeleteUser("nobody", True))

@@ -100,6 +100,7 @@ Public Class RoleTests
         Assert.Equal(New String() {"-2", CStr(editors)}, System.Web.Security.Roles.GetRolesForUser("ann"))
         Assert.True(System.Web.Security.Roles.IsUserInRole("ann", "Editors"))
         Assert.False(System.Web.Security.Roles.IsUserInRole("carl", "Editors"))
+        Assert.True(System.Web.Security.Roles.IsUserInRole("bob", "Editors"))
         Assert.Equal(New String() {"ann", "bob"}, System.Web.Security.Roles.GetUsersInRole("Editors"))
 
         Dim group As Integer = WFRoles.AddRoleGroup(New RoleGroup With {.Name = "G"})
@@ -108,6 +109,7 @@ Public Class RoleTests
         Assert.Equal(New String() {"ann", "bob", "carl"}, System.Web.Security.Roles.FindUsersInRole("Editors", "%"))
 
         System.Web.Security.Roles.RemoveUsersFromRoles(New String() {"bob"}, New String() {"Editors"})
+        Assert.False(System.Web.Security.Roles.IsUserInRole("bob", "Editors"))
         Assert.Equal(New String() {"ann"}, System.Web.Security.Roles.FindUsersInRole("Editors", "a%"))
         Assert.Equal(2, System.Web.Security.Roles.GetAllRoles().Length)
         Assert.Throws(Of System.Configuration.Provider.ProviderException)(Sub() System.Web.Security.Roles.DeleteRole("Editors", True))

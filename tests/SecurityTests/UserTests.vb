@@ -25,7 +25,11 @@ Public Class UserTests
         Assert.True(DrataVia.User.UserBase.UpdateUser(ub))
         Assert.Equal("ann@example.com", DrataVia.User.UserBase.GetUser(id).Email)
         DrataVia.User.UserBase.AddUser(NewUserBase("bob"))
-        Assert.Equal(New String() {"ann", "bob"}, DrataVia.User.UserBase.ListUser().Select(Function(u) u.Login).ToArray())
+        Dim logins As New List(Of String)
+        For Each u As DrataVia.ValueObjects.UserBase In DrataVia.User.UserBase.ListUser()
+            logins.Add(u.Login)
+        Next
+        Assert.Equal(New String() {"ann", "bob"}, logins)
 
         Assert.True(DrataVia.User.UserBase.DeleteUser(id))
         Assert.Equal(0, DrataVia.User.UserBase.GetUserbyLogin("nobody").Id)
@@ -82,7 +86,7 @@ Public Class UserTests
         provider.UpdateUser(u)
         Assert.Equal("dora@example.com", DrataVia.User.UserBase.GetUser(u.UserBaseId).Email)
         provider.DeleteUser(id)
-        Assert.Null(DrataVia.User.UserBase.GetUser(u.UserBaseId))
+        Assert.Equal(0, DrataVia.User.UserBase.GetUser(u.UserBaseId).Id)
     End Sub
 
     <Fact>

@@ -623,8 +623,10 @@ Namespace Data
             Remove(item)
             Return found
         End Function
-        Private Function TypedGetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
-            Return Cast(Of T)().GetEnumerator()
+        Private Iterator Function TypedGetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
+            For Each item As Object In DirectCast(Me, IEnumerable)
+                Yield CType(item, T)
+            Next
         End Function
     End Class
 

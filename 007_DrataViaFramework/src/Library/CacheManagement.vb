@@ -28,12 +28,12 @@ Namespace Library
         End Sub
 
         ''' <summary>
-        ''' Removes every entry whose key starts with Prefix; an empty prefix clears the cache.
+        ''' Removes every entry whose key starts with Prefix, in any case; an empty prefix clears the cache.
         ''' </summary>
         Public Shared Sub ClearAllCache(Optional ByVal Prefix As String = "")
             Dim keys As New List(Of String)
             For Each entry As DictionaryEntry In System.Web.HttpRuntime.Cache
-                If CStr(entry.Key).StartsWith(Prefix) Then keys.Add(CStr(entry.Key))
+                If CStr(entry.Key).StartsWith(Prefix, StringComparison.OrdinalIgnoreCase) Then keys.Add(CStr(entry.Key))
             Next
             For Each key As String In keys
                 RemoveFromCache(key)
