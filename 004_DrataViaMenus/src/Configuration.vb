@@ -216,7 +216,7 @@ Public Class Configuration
 		End Function
 
 		Public Function GetMenuConfig(ByVal Id As Integer, Optional ByVal StyleId As Integer = 0) As Menu
-			Return GetMenuFromCache(Id, StyleId)
+			Return GetMenuFromCache(Id, If(StyleId = 0, "", Style.GetMenuStyle(StyleId)?.StyleAlias))
 		End Function
 
 		Public Function GetMenuConfigbyAlias(ByVal MenuAlias As String, Optional ByVal StyleAlias As String = "", Optional ByVal UseCache As Boolean = True) As Menu
@@ -432,7 +432,7 @@ Public Class Configuration
 					MenuImport.MenuAlias = NewAlias
 				End If
 
-				If OwnerId <> 0 And OwnerId <> MenuImport.Owner.Id Then
+				If OwnerId <> 0 AndAlso (MenuImport.Owner Is Nothing OrElse OwnerId <> MenuImport.Owner.Id) Then
 					Dim o As New Owner
 					Data.DataMapping.GetItem(o, OwnerId, "", False, False)
 					If o.Id = 0 Then

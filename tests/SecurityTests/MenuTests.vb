@@ -51,8 +51,9 @@ Public Class MenuTests
         Assert.Equal(5, menu.Items.Count)
         Assert.Equal("blue", menu.DefaultStyle.StyleAlias)
         Assert.Equal(menu.Id, Configuration.GetMenuConfigbyAlias("main").Id)
-        Style.AddMenuStyle(New MenuStyle With {.StyleAlias = "red", .RootPattern = menu.DefaultStyle.RootPattern, .SubPattern = menu.DefaultStyle.SubPattern, .SelPattern = menu.DefaultStyle.SelPattern})
+        Dim red As Integer = Style.AddMenuStyle(New MenuStyle With {.StyleAlias = "red", .RootPattern = menu.DefaultStyle.RootPattern, .SubPattern = menu.DefaultStyle.SubPattern, .SelPattern = menu.DefaultStyle.SelPattern})
         Assert.Equal("red", Configuration.GetMenuConfigbyAlias("main", "red").DefaultStyle.StyleAlias)
+        Assert.Equal("red", Configuration.GetMenuConfig(menu.Id, red).DefaultStyle.StyleAlias)
 
         menu.Readers = "-2"
         Assert.True(Configuration.UpdateMenuConfig(menu))
@@ -93,6 +94,10 @@ Public Class MenuTests
         Dim again As Menu = Configuration.GetMenuConfig(Configuration.Management.ImportMenufromMemory(Configuration.Management.ExportMenutoMemory("main")))
         Assert.Equal("Imported main # 1", again.MenuAlias)
         Assert.Equal(0, Configuration.Management.ImportMenufromMemory(Configuration.Management.ExportMenutoMemory("main"), "", 999))
+
+        Configuration.AddMenuConfig(New Menu With {.MenuAlias = "bare", .DefaultStyle = menu.DefaultStyle})
+        Assert.True(Configuration.Management.ImportMenufromMemory(Configuration.Management.ExportMenutoMemory("bare"), "bare copy") > 0)
+        Assert.Equal(owner, Configuration.GetMenuConfig(Configuration.Management.ImportMenufromMemory(Configuration.Management.ExportMenutoMemory("bare"), "", owner)).Owner.Id)
     End Sub
 
     <Fact>
@@ -183,6 +188,19 @@ Public Class MenuTests
         Configuration.UpdateMenuConfig(menu)
         Assert.Equal("", MenuRender.RenderMenuScripts("main"))
         Assert.Equal("", MenuRender.RenderMenuScripts("none"))
+    End Sub
+
+    <Fact>
+    Public Sub N8_StyleWithNoSubOrSelectedPattern()
+        Dim blue As MenuStyle = NewMenu().DefaultStyle
+        blue.SubPattern = New MenuPattern With {.Id = -1}
+        blue.SelPattern = New MenuPattern With {.Id = -1}
+        Style.UpdateMenuStyle(blue)
+        Request("admin")
+        Dim script As String = MenuRender.RenderMenuScripts("main")
+        Assert.DoesNotContain("SS_main", script)
+        Assert.Contains("style=RS_main;", script)
+        Assert.Contains("text=Deep", script)
     End Sub
 
     <Fact>

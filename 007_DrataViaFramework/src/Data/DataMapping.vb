@@ -474,7 +474,15 @@ Namespace Data
                     If row.ContainsKey(r.Name & "Id") AndAlso row(r.Name & "Id") IsNot DBNull.Value Then
                         Dim refMap As ClassMap = MapOf(r.PropertyType)
                         Dim rows = Query(conn, String.Format("SELECT * FROM {0} WHERE {1} = @p0", refMap.Table, refMap.KeyColumn), New Object() {row(r.Name & "Id")})
-                        If rows.Count > 0 Then r.SetValue(item, Materialize(conn, refMap, rows(0), Depth + 1), Nothing)
+                        If rows.Count > 0 Then
+                            r.SetValue(item, Materialize(conn, refMap, rows(0), Depth + 1), Nothing)
+                        Else
+                            ' A key with no row, such as a style's SubPattern of Id -1, loads as an
+                            ' object holding that key.
+                            Dim target As Object = Activator.CreateInstance(refMap.Type)
+                            refMap.Key.SetValue(target, ConvertValue(row(r.Name & "Id"), refMap.Key.PropertyType), Nothing)
+                            r.SetValue(item, target, Nothing)
+                        End If
                     End If
                 Next
             End If
