@@ -473,16 +473,18 @@ Namespace Data
                 For Each r As PropertyInfo In map.References
                     If row.ContainsKey(r.Name & "Id") AndAlso row(r.Name & "Id") IsNot DBNull.Value Then
                         Dim refMap As ClassMap = MapOf(r.PropertyType)
-                        Dim rows = Query(conn, String.Format("SELECT * FROM {0} WHERE {1} = @p0", refMap.Table, refMap.KeyColumn), New Object() {row(r.Name & "Id")})
+                        Dim refKey As Object = row(r.Name & "Id")
+                        Dim rows = Query(conn, String.Format("SELECT * FROM {0} WHERE {1} = @p0", refMap.Table, refMap.KeyColumn), New Object() {refKey})
+                        Dim target As Object
                         If rows.Count > 0 Then
-                            r.SetValue(item, Materialize(conn, refMap, rows(0), Depth + 1), Nothing)
+                            target = Materialize(conn, refMap, rows(0), Depth + 1)
                         Else
                             ' A key with no row, such as a style's SubPattern of Id -1, loads as an
                             ' object holding that key.
-                            Dim target As Object = Activator.CreateInstance(refMap.Type)
-                            refMap.Key.SetValue(target, ConvertValue(row(r.Name & "Id"), refMap.Key.PropertyType), Nothing)
-                            r.SetValue(item, target, Nothing)
+                            target = Activator.CreateInstance(refMap.Type)
+                            refMap.Key.SetValue(target, ConvertValue(refKey, refMap.Key.PropertyType), Nothing)
                         End If
+                        r.SetValue(item, target, Nothing)
                     End If
                 Next
             End If

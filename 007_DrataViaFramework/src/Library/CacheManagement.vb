@@ -28,7 +28,8 @@ Namespace Library
         End Sub
 
         ''' <summary>
-        ''' Removes every entry whose key starts with Prefix, in any case; an empty prefix clears the cache.
+        ''' Removes every entry whose key starts with Prefix, in any case; an empty prefix clears
+        ''' the cache.
         ''' </summary>
         Public Shared Sub ClearAllCache(Optional ByVal Prefix As String = "")
             Dim keys As New List(Of String)
