@@ -455,6 +455,8 @@ Public Class Configuration
 							Exit Do
 						End If
 					Loop
+					' All fifty numbered aliases are taken too: nothing is imported.
+					If m IsNot Nothing AndAlso m.Id > 0 Then Return 0
 
 					MenuImport.MenuAlias = NewAlias2
 				End If

@@ -128,8 +128,9 @@ Public Class MenuRender
                 If thisLevel = 1 Then HeightRoot = HeightRoot + 1
                 ' The selected path is cut to its first three characters, the root ancestor,
                 ' because only root items are compared with it when rendering. RequestValue is "0"
-                ' when the request carries no value for MenuAlias.
-                If thisMenuItem.ID = RequestValue Then SelectedPath = thisMenuItem.Hierarchy.Substring(0, 3)
+                ' when the request carries no value for MenuAlias. The Id is compared as text, so a
+                ' value that is not a number selects nothing.
+                If CStr(thisMenuItem.ID) = RequestValue Then SelectedPath = thisMenuItem.Hierarchy.Substring(0, 3)
                 'Create the Menu Items render sorting by hierarchy
                 If Not MenuItems.ContainsKey(thisLevel) Then
                     MenuItems.Add(thisLevel, New SortedList(Of String, MenuItem))
@@ -251,8 +252,8 @@ Public Class MenuRender
                     End If
                 Next
             End If
-            If Not Visible Then
-                ' A repeated Hierarchy throws here, unlike RenderMenuScripts, which only warns.
+            ' For a repeated Hierarchy the first item is kept, as in RenderMenuScripts.
+            If Not Visible AndAlso Not MenuItems.ContainsKey(thisMenuItem.Hierarchy) Then
                 MenuItems.Add(thisMenuItem.Hierarchy, thisMenuItem)
             End If
         Next thisMenuItem
@@ -262,7 +263,7 @@ Public Class MenuRender
         sMenuRender.Append("<siteMap xmlns=""http://schemas.microsoft.com/AspNet/SiteMap-File-1.0"" >")
         sMenuRender.Append(vbCrLf)
         Dim LastLevel As Short = 0
-        Dim CurrentLevel As Short = 1
+        Dim CurrentLevel As Short = 0
         ' Nodes are opened without closing, and each next item decides how many to close. An equal
         ' level closes the previous sibling. A shallower level closes from LastLevel down to
         ' CurrentLevel. A deeper level leaves the parent open. Example: "001", "001002", "002"
@@ -548,8 +549,8 @@ Public Class MenuRender
         Dim treeMenuItems As New List(Of MenuTree)
         Dim thisItemList As New SortedDictionary(Of String, MenuItem)
         For Each itm As MenuItem In thisMenu.Items
-            ' Keys are the Hierarchy as stored, so a repeated value throws.
-            thisItemList.Add(itm.Hierarchy, itm)
+            ' Keys are the Hierarchy as stored; for a repeated value the first item is kept.
+            If Not thisItemList.ContainsKey(itm.Hierarchy) Then thisItemList.Add(itm.Hierarchy, itm)
         Next
         ' Sorted keys put a parent before its children ("001" before "001002"), so AddTreeChild
         ' finds the parent already in the tree. Three-character keys are roots.
@@ -708,7 +709,9 @@ Public Class MenuRender
             sPatterns.Add("SubMenu", sSubMenu.ToString)
             sPatterns.Add("SubItems", sSubItems.ToString)
         Else
-            sPatterns.Add("SubMenu", sPatterns("Root"))
+            ' Without a sub pattern of its own, each submenu block takes the root style under its
+            ' own NOMESUB name.
+            sPatterns.Add("SubMenu", vbCrLf & "with(NOMESUB=new menuname(""NOMESUB"")){" & vbCrLf & vbTab & vbTab & "style=RS_" & MenuName & ";")
             sPatterns.Add("SubItems", sPatterns("RootItems"))
         End If
         sSelected = New System.Text.StringBuilder("")

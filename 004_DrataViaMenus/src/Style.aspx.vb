@@ -174,7 +174,7 @@ Public Class Style
         Public Function AddMenuStyle(ByVal MenuStyleInfo As DrataVia.ValueObjects.MenuStyle) As Integer
             Try
                 DataMapping.AddItem(MenuStyleInfo, "")
-                DrataVia.Monitoring.Events.Raise(DrataVia.Monitoring.EventTypes.SecurityAudit, "AddMenuStyle", "Name : " & MenuStyleInfo.StyleAlias, DrataVia.Monitoring.EventCodes.MethodFailed, Nothing)
+                DrataVia.Monitoring.Events.Raise(DrataVia.Monitoring.EventTypes.SecurityAudit, "AddMenuStyle", "Name : " & MenuStyleInfo.StyleAlias, DrataVia.Monitoring.EventCodes.MenuManagement, Nothing)
                 Return MenuStyleInfo.Id
             Catch ex As Exception
                 DrataVia.Monitoring.Events.Raise(DrataVia.Monitoring.EventTypes.MethodFailed, "MenuStyle Management", "AddMenuStyle Error : " & ex.Message, DrataVia.Monitoring.EventCodes.MethodFailed, ex)
@@ -185,7 +185,7 @@ Public Class Style
             Try
                 If IsInUse(MenuStyleId) Then Menus.Configuration.ClearMenuCache()
                 DataMapping.DeleteItem(GetType(DrataVia.ValueObjects.MenuStyle), MenuStyleId, "")
-                DrataVia.Monitoring.Events.Raise(DrataVia.Monitoring.EventTypes.SecurityAudit, "DeleteMenuStyle", "Id : " & MenuStyleId, DrataVia.Monitoring.EventCodes.MethodFailed, Nothing)
+                DrataVia.Monitoring.Events.Raise(DrataVia.Monitoring.EventTypes.SecurityAudit, "DeleteMenuStyle", "Id : " & MenuStyleId, DrataVia.Monitoring.EventCodes.MenuManagement, Nothing)
                 Return True
             Catch ex As Exception
                 DrataVia.Monitoring.Events.Raise(DrataVia.Monitoring.EventTypes.MethodFailed, "MenuStyle Management", "DeleteMenuStyle Error : " & ex.Message, DrataVia.Monitoring.EventCodes.MethodFailed, ex)
@@ -217,7 +217,7 @@ Public Class Style
             Try
                 DataMapping.UpdateItem(MenuStyleInfo, "")
                 If IsInUse(MenuStyleInfo.Id) Then Menus.Configuration.ClearMenuCache()
-                DrataVia.Monitoring.Events.Raise(DrataVia.Monitoring.EventTypes.SecurityAudit, "UpdateMenuStyle", "Name : " & MenuStyleInfo.StyleAlias, DrataVia.Monitoring.EventCodes.MethodFailed, Nothing)
+                DrataVia.Monitoring.Events.Raise(DrataVia.Monitoring.EventTypes.SecurityAudit, "UpdateMenuStyle", "Name : " & MenuStyleInfo.StyleAlias, DrataVia.Monitoring.EventCodes.MenuManagement, Nothing)
                 Return True
             Catch ex As Exception
                 DrataVia.Monitoring.Events.Raise(DrataVia.Monitoring.EventTypes.MethodFailed, "MenuStyle Management", "UpdateMenuStyle Error : " & ex.Message, DrataVia.Monitoring.EventCodes.MethodFailed, ex)

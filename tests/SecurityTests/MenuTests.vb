@@ -179,6 +179,8 @@ Public Class MenuTests
         Assert.Contains("offbgcolor=00ff00", script)
         Assert.DoesNotContain("Local", script)
         Assert.EndsWith("montaMenus();</script></DIV>", script)
+        Request("admin", "main=home")
+        Assert.Contains("text=Home", MenuRender.RenderMenuScripts("main"))
 
         Request("guest")
         script = MenuRender.RenderMenuScripts("main")
@@ -201,6 +203,8 @@ Public Class MenuTests
         Assert.DoesNotContain("SS_main", script)
         Assert.Contains("style=RS_main;", script)
         Assert.Contains("text=Deep", script)
+        Assert.Contains("with(main_F001=new menuname(""main_F001"")){", script)
+        Assert.Contains("showmenu=main_F001;", script)
     End Sub
 
     <Fact>
@@ -215,6 +219,14 @@ Public Class MenuTests
         Request()
         Assert.Contains("roles=""" & _adminRole & """", MenuRender.RenderMenuXML("main", "", True))
         Assert.DoesNotContain("Admin", MenuRender.RenderMenuXML("main"))
+
+        Configuration.Item.AddMenuItem(New MenuItem With {.Hierarchy = "001", .Name = "Home again", .ParentMenu = Configuration.GetMenuConfigbyAlias("main")})
+        Assert.Single(XDocument.Parse(MenuRender.RenderMenuXML("main")).Root.Elements(ns + "siteMapNode").Where(Function(n) n.Attribute("title").Value = "Home"))
+        Assert.DoesNotContain("Home again", MenuRender.RenderMenuULLI("main"))
+        Dim local As New Menu With {.MenuAlias = "local", .DefaultStyle = Configuration.GetMenuConfigbyAlias("main").DefaultStyle}
+        Configuration.AddMenuConfig(local)
+        Configuration.Item.AddMenuItem(New MenuItem With {.Hierarchy = "001", .Name = "Local", .LocalOnly = True, .ParentMenu = local})
+        Assert.Empty(XDocument.Parse(MenuRender.RenderMenuXML("local")).Descendants(ns + "siteMapNode"))
     End Sub
 
     <Fact>

@@ -58,12 +58,14 @@ Namespace Library
         End Function
 
         ''' <summary>
-        ''' The object that ConvertObjectToString gave as text.
+        ''' The object that ConvertObjectToString gave as text. Binary text builds only the types of
+        ''' ItemType's namespace, their lists and arrays, and plain values.
         ''' </summary>
         Public Shared Function GetObjectFromString(ByVal ItemType As Type, ByVal SerializeAs As Configuration.SettingsSerializeAs, ByVal Value As String) As Object
             If SerializeAs = Configuration.SettingsSerializeAs.Binary Then
                 Using stream As New IO.MemoryStream(Convert.FromBase64String(Value))
                     Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+                    formatter.Binder = New NamespaceBinder With {.ItemType = ItemType}
                     Return formatter.Deserialize(stream)
                 End Using
             End If
@@ -71,6 +73,23 @@ Namespace Library
                 Return New Xml.Serialization.XmlSerializer(ItemType).Deserialize(reader)
             End Using
         End Function
+
+        Private Class NamespaceBinder
+            Inherits Runtime.Serialization.SerializationBinder
+            Public ItemType As Type
+
+            Public Overrides Function BindToType(ByVal AssemblyName As String, ByVal TypeName As String) As Type
+                Dim t As Type = Type.GetType(TypeName & ", " & AssemblyName)
+                If t Is Nothing OrElse Not Allowed(t) Then Throw New Runtime.Serialization.SerializationException("Type not allowed: " & TypeName)
+                Return t
+            End Function
+
+            Private Function Allowed(ByVal t As Type) As Boolean
+                If t.IsArray Then Return Allowed(t.GetElementType())
+                If t.IsGenericType Then Return t.GetGenericTypeDefinition() Is GetType(List(Of )) AndAlso t.GetGenericArguments().All(AddressOf Allowed)
+                Return t.IsPrimitive OrElse t Is GetType(String) OrElse t Is GetType(DateTime) OrElse (t.Assembly Is ItemType.Assembly AndAlso t.Namespace = ItemType.Namespace)
+            End Function
+        End Class
 
         ''' <summary>
         ''' Copies each property of Source to the property of Target with the same name, where
