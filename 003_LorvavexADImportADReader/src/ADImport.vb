@@ -61,11 +61,10 @@ Public Class ADImport : Implements IDisposable
         ' LDAPPath of the provider that asks for it.
         If connection Is Nothing Then
 
-            server = configuration.LDAPPath.Split(":").LastOrDefault.
-                                                        Replace("//", "").
+            ' A port after the host ("host:389") stays in server, for LdapDirectoryIdentifier.
+            server = configuration.LDAPPath.Split(New String() {"//"}, StringSplitOptions.None).LastOrDefault.
                                                         Split("/").FirstOrDefault
-            distinguishedName = configuration.LDAPPath.Split(":").LastOrDefault.
-                                                        Replace("//", "").
+            distinguishedName = configuration.LDAPPath.Split(New String() {"//"}, StringSplitOptions.None).LastOrDefault.
                                                         Split("/").LastOrDefault
             ' When the path has no "/", the first and last parts are the same host name, so an
             ' empty base DN is passed to the search request.
@@ -399,9 +398,8 @@ Public Class ADImport : Implements IDisposable
             Dim result As New ADImportedUser
             result.UserInfo = New DrataVia.Objects.UserInfo
 
-            ' fields must not be Nothing here. For Each would throw, and the handler below would
-            ' drop every user.
-            For Each field As Configuration.Field In fields
+            ' With no fields, only the logon, name and e-mail below are set.
+            For Each field As Configuration.Field In If(fields, New Configuration.Fields)
                 Dim value As String
                 ' A template such as "{givenName}.{sn}" is filled from the entry. An attribute
                 ' that is missing reads as Nothing, and Replace then removes its placeholder: with
@@ -472,7 +470,7 @@ Public Class ADImport : Implements IDisposable
                                                                               domain)
                 Else
                     domain = String.Format("@{0}.com",
-                                           configuration.Domain.ToLower)
+                                           If(configuration.Domain, String.Empty).ToLower)
                 End If
 
                 result.UserInfo.Email = String.Format("{0}{1}", samAccountName.ToLower, domain)

@@ -58,14 +58,14 @@ Public Class ADImportedRole
 
     Public Overrides Function Equals(obj As Object) As Boolean
         ' Only an exact ADImportedRole matches, so derived instances never compare equal.
-        If obj.GetType() IsNot GetType(ADImportedRole) Then
+        If obj Is Nothing OrElse obj.GetType() IsNot GetType(ADImportedRole) Then
             Return False
         End If
         Return CType(obj, ADImportedRole).RoleName.Equals(RoleName, StringComparison.InvariantCultureIgnoreCase)
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return RoleName.GetHashCode()
+        Return StringComparer.InvariantCultureIgnoreCase.GetHashCode(RoleName)
     End Function
 
 #End Region

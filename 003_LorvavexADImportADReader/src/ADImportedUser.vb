@@ -47,7 +47,7 @@ Public Class ADImportedUser
 
     Public Overrides Function Equals(obj As Object) As Boolean
         ' Only an exact ADImportedUser matches, so derived instances never compare equal.
-        If obj.GetType() IsNot GetType(ADImportedUser) Then
+        If obj Is Nothing OrElse obj.GetType() IsNot GetType(ADImportedUser) Then
             Return False
         End If
         ' Logons that differ only in letter case count as the same user.
@@ -56,11 +56,12 @@ Public Class ADImportedUser
 
 
     ''' <summary>
-    ''' Serves as the default hash function. Returns a hash code based on the logon name.
+    ''' Serves as the default hash function. Returns a hash code based on the logon name, in any
+    ''' letter case, as Equals compares it.
     ''' </summary>
 
     Public Overrides Function GetHashCode() As Integer
-        Return WinLogon.GetHashCode()
+        Return StringComparer.InvariantCultureIgnoreCase.GetHashCode(WinLogon)
     End Function
 
 #End Region

@@ -26,6 +26,8 @@ Namespace System.DirectoryServices.Protocols
             Me.New(Server, 389)
         End Sub
         Public Sub New(ByVal Server As String, ByVal Port As Integer)
+            ' Like the real class, the server may carry its port after a colon ("host:389").
+            If Server.Contains(":") Then Port = CInt(Server.Substring(Server.LastIndexOf(":") + 1)) : Server = Server.Remove(Server.LastIndexOf(":"))
             Me.Server = Server : Me.Port = Port
         End Sub
     End Class

@@ -39,9 +39,14 @@ Public Class ADReaderTests
         Assert.Equal("bruno@mail.corp.local", users("bruno").UserInfo.Email)
         Assert.Null(users("bruno").UserComplement)
         Assert.Equal("", users("carla").UserInfo.Login)
+        Assert.Single(New HashSet(Of ADImportedUser)({ana, New ADImportedUser With {.UserInfo = New DrataVia.Objects.UserInfo With {.WinLogon = "ANA"}}}))
+        Assert.False(ana.Equals(Nothing))
+        Assert.Equal(3, ADImport.ListADUsers(Provider(), Nothing, 0).Count)
         Assert.Equal(2, ADImport.ListADUsers(settings, UserFields(), 2).Count)
         settings.UserFilter = "(sAMAccountName=c*)"
         Assert.Equal("carla", ADImport.ListADUsers(settings, UserFields(), 0).Single().WinLogon)
+        settings.UserFilter = "(sAMAccountName=b*)" : settings.MissingEmailDomain = "" : settings.Domain = Nothing
+        Assert.Equal("bruno", ADImport.ListADUsers(settings, UserFields(), 0).Single().WinLogon)
     End Sub
 
     <Fact>
@@ -87,6 +92,8 @@ Public Class ADReaderTests
         Assert.Equal(New String() {"carla", "dario"}, roles("AD_IT (Admins)").Users.OrderBy(Function(u) u).ToArray())
         Assert.True(roles("AD_Sales Team").Enabled)
         Assert.False(roles("AD_Empty").Enabled)
+        Assert.Single(New HashSet(Of ADImportedRole)({roles("AD_Empty"), New ADImportedRole With {.RoleInfo = New DrataVia.Objects.Role With {.Name = "ad_empty"}}}))
+        Assert.False(roles("AD_Empty").Equals(Nothing))
         settings.Domain = "corp.local"
         Assert.Equal("corp.local\ana", ADImport.ListRoleUsers("CN=Sales Team,OU=Sales,DC=corp,DC=local", settings).First())
         settings.ImportRoles = False
@@ -102,6 +109,8 @@ Public Class ADReaderTests
         Assert.Equal(3, ADImport.ListADRoles(settings).Count)
         settings = Provider()
         settings.Domain = "corp.local"
+        Assert.Equal(3, ADImport.ListADRoles(settings).Count)
+        settings.LDAPPath = "LDAP://127.0.0.1:389/DC=corp,DC=local"
         Assert.Equal(3, ADImport.ListADRoles(settings).Count)
     End Sub
 
