@@ -348,8 +348,10 @@ Public Class Provider
                 Dim tmpFilterCriteria As List(Of IFilter) = New List(Of IFilter)
                 tmpFilterCriteria.Add(DataMapping.Expressions.CreateFilter(fieldToMatch, IListFilter.CompareType.Contains, fieldValueToMatch, True))
                 BaseCollection = DataMapping.ListItems(GetType(UserBase), "", False, sortCriteria, tmpFilterCriteria, Nothing, pageSize, pageSize*pageIndex)
+                totalRecords = DataMapping.ListItems(GetType(UserBase), "", False, Nothing, tmpFilterCriteria).Count
             Else
                 BaseCollection = DataMapping.ListItems(GetType (UserBase), "", false, sortCriteria, nothing, nothing, pageSize, pageSize*pageIndex)
+                totalRecords = DataMapping.ListItems(GetType(UserBase)).Count
             End If
 
             Dim col As New ArrayList
@@ -364,7 +366,6 @@ Public Class Provider
                 End If
             Next
 
-            totalRecords = col.Count
             retColl = GetMembersFromVO(col)
         Catch ex As Exception
             Events.Raise(EventTypes.Error, "Membership Provider", ex.ToString(), EventCodes.Membership, ex)
@@ -399,7 +400,7 @@ Public Class Provider
         _MaxInvalidPasswordAttempts = Convert.ToInt32(GetConfigValue(config("maxInvalidPasswordAttempts"), "5"))
         _PasswordAttemptWindow = Convert.ToInt32(GetConfigValue(config("passwordAttemptWindow"), "10"))
         _MinRequiredNonAlphanumericCharacters = _
-            Convert.ToInt32(GetConfigValue(config("minRequiredAlphaNumericCharacters"), "1"))
+            Convert.ToInt32(GetConfigValue(config("minRequiredNonalphanumericCharacters"), "1"))
         _MinRequiredPasswordLength = Convert.ToInt32(GetConfigValue(config("minRequiredPasswordLength"), "7"))
         _PasswordStrengthRegularExpression = _
             Convert.ToString(GetConfigValue(config("passwordStrengthRegularExpression"), ""))
@@ -648,6 +649,7 @@ Public Class Provider
 
         Try
             Dim BaseCollection As IList = DataMapping.ListAllItems(GetType(ValueObjects.Membership), "", False, Nothing, pageSize, pageSize * pageIndex)
+            totalRecords = DataMapping.ListAllItems(GetType(ValueObjects.Membership)).Count
 
             retColl = GetMembersFromVO(BaseCollection)
         Catch ex As Exception

@@ -166,6 +166,9 @@ Public Class MembershipTests
         Dim total As Integer
         Assert.Equal(New String() {"kim", "kit", "lea"}, Membership.GetAllUsers().Cast(Of MembershipUser).Select(Function(u) u.UserName).ToArray())
         Assert.Equal(1, Membership.Provider.GetAllUsers(1, 2, total).Count)
+        Assert.Equal(3, total)
+        Assert.Equal(1, Membership.Provider.FindUsersByName("ki", 0, 1, total).Count)
+        Assert.Equal(2, total)
         Assert.Equal(New String() {"kim", "kit"}, Membership.FindUsersByName("ki").Cast(Of MembershipUser).Select(Function(u) u.UserName).ToArray())
         Assert.Equal("lea", Membership.FindUsersByEmail("lea@").Cast(Of MembershipUser).Single().UserName)
         Assert.Equal("kit", Membership.GetUserNameByEmail("kit@example.org"))
