@@ -10,7 +10,7 @@ Public Class ImportRole
   Public Overrides Function Equals(ByVal obj As Object) As Boolean
     Dim item As ImportRole = TryCast(obj, ImportRole)
 
-    If obj.GetType IsNot GetType(ImportRole) Then Return False
+    If obj Is Nothing OrElse obj.GetType IsNot GetType(ImportRole) Then Return False
 
     Return item.Id = Me.Id
   End Function

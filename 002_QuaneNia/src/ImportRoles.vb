@@ -292,7 +292,7 @@ Public Module ImportRoles
         ' Every current member starts as a candidate for removal. Each AD user who is already a
         ' member is struck off, and whoever is left is removed. Example: members {1,2,3}, AD
         ' resolves to {2,4}: add {4}, remove {1,3}.
-        rolesToRemove.AddRange(From u In role.Users Select u.Id)
+        If role.Users IsNot Nothing Then rolesToRemove.AddRange(From u In role.Users Select u.Id)
         Dim rolesToAdd As New List(Of Integer)
         'Get users and add them to the users to add list if they are not already added
         For Each winlogon In winlogons

@@ -10,7 +10,7 @@ Public Class ImportUser
   Public Overrides Function Equals(ByVal obj As Object) As Boolean
     Dim item As ImportUser = TryCast(obj, ImportUser)
 
-    If obj.GetType IsNot GetType(ImportUser) Then Return False
+    If obj Is Nothing OrElse obj.GetType IsNot GetType(ImportUser) Then Return False
 
     Return item.Id = Me.Id
   End Function

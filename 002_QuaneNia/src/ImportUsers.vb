@@ -123,6 +123,8 @@ Public Module ImportUsers
             LogMessage("AddUsers", $"Error adding Membership information for [{adUser.UserInfo.FullName}].")
             ConsoleLogger.ConsoleWriteLine("##ERROR: Error adding membership information for {0}!", adUser.UserInfo.FullName)
             DBContext.DeleteItem(lorvavexUser, Nothing, False)
+            errorCount += 1
+            Continue For
           End If
 
           If Not adUser.UserComplement Is Nothing Then

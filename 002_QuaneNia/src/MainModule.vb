@@ -47,7 +47,7 @@ Module MainModule
       Dim [exit] As Boolean = True
       While [exit]
         Dim KeyInfo As ConsoleKeyInfo = System.Console.ReadKey(True)
-        If (KeyInfo.Modifiers And ConsoleModifiers.Control) <> 0 AndAlso (KeyInfo.Key And ConsoleKey.C) <> 0 Then
+        If (KeyInfo.Modifiers And ConsoleModifiers.Control) <> 0 AndAlso KeyInfo.Key = ConsoleKey.C Then
           [exit] = False
         End If
         System.Threading.Thread.Sleep(500)

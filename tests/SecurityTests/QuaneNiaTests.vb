@@ -95,6 +95,7 @@ Public Class QuaneNiaTests
             Assert.False(disabled.Enabled)
             Assert.Empty(disabled.Users)
             Assert.True(DrataVia.Role.WFRoles.GetRole(other.Id).Enabled)
+            Assert.False(other.Equals(Nothing))
 
             sales.Enabled = False
             DrataVia.Role.WFRoles.UpdateRole(sales)
@@ -130,6 +131,10 @@ Public Class QuaneNiaTests
             Assert.Equal(0, seats)
             Dim ana As ImportUser = Portal("ana")
             Assert.Equal("CORP", ana.Source)
+            ' ana's membership account exists already, so adding her again fails and takes no seat.
+            seats = 1
+            ImportUsers.AddUsers(seats, ADReaderTests.Provider(), 0, users.Where(Function(u) u.WinLogon = "ana"))
+            Assert.Equal(1, seats)
             Request()
             Assert.True(Membership.ValidateUser("ana", "Welcome-1"))
             Assert.Equal("Sales Manager", DrataVia.WFPortal.Management.UserComplement.GetInfo(ana.Id).Title)
