@@ -43,6 +43,8 @@ Public Class RoleManager
             If User.Roles Is Nothing Then User.Roles = New List(Of ValueObjects.Role)
             Dim strRole As String = ""
             For intCount As Integer = 0 To RoleIds.Length - 1
+                ' Each role is loaded into an instance of its own, so the roles added before stay.
+                objRole = New ValueObjects.Role
                 DataMapping.GetItem(objRole, RoleIds(intCount))
                 ' Contains keeps a role the user already holds from being added twice.
                 If Not User.Roles.Contains(objRole) Then
@@ -93,6 +95,7 @@ Public Class RoleManager
     ''' Nothing, no Return is reached and the result is False, the Boolean default.
     ''' </summary>
     Public Function AppendUsersToRole(ByVal RoleId As Integer, ByVal UserIds() As Integer) As Boolean Implements IRoleManager.AppendUsersToRole
+        Dim strSession As String = ""
         Try
             If Not UserIds Is Nothing Then
                 Dim objUser As New UserBase
@@ -102,8 +105,8 @@ Public Class RoleManager
                     Dim strUsers As String = ""
                     For intCount As Integer = 0 To UserIds.Length - 1
                         ' Each user is loaded and saved in its own session, which is destroyed
-                        ' before the next id is handled.
-                        Dim strSession As String = DataMapping.CreateSession(objUser.GetType)
+                        ' before the next id is handled, or when a step fails.
+                        strSession = DataMapping.CreateSession(objUser.GetType)
                         DataMapping.GetItem(objUser, UserIds(intCount), strSession)
                         If Not objUser Is Nothing Then
                             ' An Id of 0 is taken to mean no user was loaded for that id, and the
@@ -126,6 +129,7 @@ Public Class RoleManager
                 End If
             End If
         Catch ex As Exception
+            DataMapping.DestroySession(strSession)
             Events.Raise(EventTypes.Error, "Role Manager", "AppendUsersToRole Error : " & ex.Message, EventCodes.Information, ex)
             Return False
         End Try
@@ -207,6 +211,7 @@ Public Class RoleManager
             If objUser Is Nothing Then Return Nothing
             Dim RetList As IList(Of ValueObjects.Role) = objUser.Roles
             If IncludeRoleGroupMembers And Not objUser.RoleGroups Is Nothing Then
+                If RetList Is Nothing Then RetList = New List(Of ValueObjects.Role)
                 Dim RoleGroup As RoleGroup
                 Dim Role As ValueObjects.Role
                 For intCount As Short = 0 To objUser.RoleGroups.Count - 1
@@ -253,7 +258,7 @@ Public Class RoleManager
 
     ''' <summary>
     ''' Users are taken off the role's Users list, and the role is saved once after the loop. Each
-    ''' user's cache is cleared inside the loop, before that save.
+    ''' user's cache is cleared after that save, so no check in between caches the old roles again.
     ''' </summary>
     Public Function RemoveUsersFromRole(ByVal RoleId As Integer, ByVal UserIds() As Integer) As Boolean Implements IRoleManager.RemoveUsersFromRole
         Try
@@ -262,15 +267,17 @@ Public Class RoleManager
             DataMapping.GetItem(objRole, RoleId, , True)
             If User.Roles Is Nothing Then User.Roles = New List(Of ValueObjects.Role)
             Dim strUsers As String = ""
+            Dim removedUsers As New List(Of UserBase)
             For intCount As Integer = 0 To UserIds.Length - 1
                 DataMapping.GetItem(User, UserIds(intCount))
                 If objRole.Users.Contains(User) Then
                     objRole.Users.Remove(User)
                 End If
-                LimpaCache(User)
+                removedUsers.Add(User)
                 strUsers &= UserIds(intCount) & ";"
             Next
             DataMapping.UpdateItem(objRole)
+            removedUsers.ForEach(AddressOf LimpaCache)
             Events.Raise(EventTypes.Information, "RemoveUsersFromRole", "RoleId : " & RoleId & " IDs : " & strUsers, EventCodes.Information)
             Return True
         Catch ex As Exception

@@ -108,8 +108,8 @@ Public Class RoleProvider
 
     ''' <summary>
     ''' Creates an enabled role that is neither a system role nor a Windows role, owned by the
-    ''' global owner. Every exception, including the validation failures below, is raised as an
-    ''' Error event and is not rethrown to the caller.
+    ''' global owner. Every exception, including the validation failures below and a failed add, is
+    ''' raised as an Error event and thrown on to the caller.
     ''' </summary>
     Public Overrides Sub CreateRole(ByVal roleName As String)
         Try
@@ -131,10 +131,11 @@ Public Class RoleProvider
                 .WinRole = False
             End With
 
-            WFRoles.AddRole(RoleInfo)
+            If WFRoles.AddRole(RoleInfo) = -1 Then Throw New ProviderException(String.Format("Role {0} could not be created.", roleName))
 
         Catch raisedException As Exception
             Raise(EventTypes.Error, "Role Manager", "AddRole Error : " & raisedException.Message, EventCodes.GenericList, raisedException)
+            Throw
         End Try
     End Sub
 

@@ -95,6 +95,8 @@ Public Class RoleTests
         System.Web.Security.Roles.CreateRole("Readers")
         Assert.True(System.Web.Security.Roles.RoleExists("Editors"))
         Assert.False(System.Web.Security.Roles.RoleExists("Nobody"))
+        Assert.Throws(Of System.Configuration.Provider.ProviderException)(Sub() System.Web.Security.Roles.CreateRole("Editors"))
+        Assert.Throws(Of System.Configuration.Provider.ProviderException)(Sub() System.Web.Security.Roles.CreateRole("A;B"))
         System.Web.Security.Roles.AddUsersToRoles(New String() {"ann", "bob"}, New String() {"Editors"})
         Dim editors As Integer = WFRoles.GetRolebyName("Editors").Id
         Assert.Equal(New String() {"-2", CStr(editors)}, System.Web.Security.Roles.GetRolesForUser("ann"))
