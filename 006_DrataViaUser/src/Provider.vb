@@ -33,7 +33,7 @@ Public Class Provider
                 DrataVia.Data.DataMapping.AddConnStringMapping(GetType(ValueObjects.Location).FullName, config("UserBaseConnectionString"))
                 DrataVia.Data.DataMapping.AddConnStringMapping(GetType(ValueObjects.UserBase).FullName, config("UserBaseConnectionString"))
             End If
-            _DetachUserBase = CBool(config("DetachUserBase"))
+            _DetachUserBase = Not String.IsNullOrEmpty(config("DetachUserBase")) AndAlso CBool(config("DetachUserBase"))
             MyBase.Initialize(name, config)
         Catch ex As Exception
             DrataVia.Monitoring.Events.Raise(EventTypes.CriticalError, "User Provider.Initialize", "Initialize User Error : " & ex.Message, EventCodes.ExceptionError, ex)
@@ -175,8 +175,9 @@ Public Class Provider
         If (PropertyName.ToLower = "login") Then
             PropertyValue = DrataVia.Library.User.ParseNumericLogin(PropertyValue)
         End If
-        ' The key uses PropertyName exactly as given. Update and delete only remove keys
-        ' spelled "Login" and "WinLogon", and only for the brief and full user entries.
+        ' The key uses PropertyName exactly as given. Update removes keys spelled "Login",
+        ' "WinLogon", "Email" and "Guid", delete only "Login" and "WinLogon", and both remove the
+        ' brief and full user entries.
         UserId = DrataVia.Library.CacheManagement.GetFromCache("WFUSR_" & PropertyName & "_" & PropertyValue)
         If UserId > 0 Then
             Item = DrataVia.Library.CacheManagement.GetFromCache(ItemName & UserId)
@@ -311,16 +312,17 @@ Public Class Provider
 
     ''' <summary>
     ''' Membership is queried by WinLogon under Windows authentication and by Login otherwise,
-    ''' so the matching field must hold the membership user name.
+    ''' so the matching field must hold the membership user name. A user with no membership
+    ''' account is not enabled.
     ''' </summary>
     Private Function isEnabled(userInfo As IUserInfo) As Boolean
         If userInfo Is Nothing Then
             Return False
         End If
         If Settings.IsWindowsAuthentication Then
-            Return Membership.GetUser(userInfo.WinLogon).IsApproved
+            Return If(Membership.GetUser(userInfo.WinLogon)?.IsApproved, False)
         Else
-            Return Membership.GetUser(userInfo.Login).IsApproved
+            Return If(Membership.GetUser(userInfo.Login)?.IsApproved, False)
         End If
     End Function
 
@@ -384,8 +386,10 @@ Public Class Provider
         End If
         Try
             Dim oldUserInfo As DrataVia.ValueObjects.IUserInfo
-            ' The old record is read before saving. This lets the cache keys of the previous
-            ' Login and WinLogon be removed even when the update changes them.
+            ' The old record is read before saving, from the data, since the cached entry may be
+            ' the very object passed in. This lets the cache keys of the previous Login, WinLogon,
+            ' Email and Guid be removed even when the update changes them.
+            CacheManagement.RemoveFromCache("WFUSR" & CType(UserInfo, DrataVia.ValueObjects.IUserInfo).Id)
             oldUserInfo = GetUserFromCache(CType(UserInfo, DrataVia.ValueObjects.IUserInfo).Id, False)
             UserInfo.Login = DrataVia.Library.User.ParseNumericLogin(UserInfo.Login)
             ' The UserBase row is identified by the UserBaseId already on the user.
@@ -412,6 +416,14 @@ Public Class Provider
 
                 If oldUserInfo.WinLogon <> "" Then
                     CacheManagement.RemoveFromCache("WFUSR_WinLogon_" & oldUserInfo.WinLogon)
+                End If
+
+                If oldUserInfo.Email <> "" Then
+                    CacheManagement.RemoveFromCache("WFUSR_Email_" & oldUserInfo.Email)
+                End If
+
+                If oldUserInfo.Guid <> "" Then
+                    CacheManagement.RemoveFromCache("WFUSR_Guid_" & oldUserInfo.Guid)
                 End If
             Else
                 CacheManagement.RemoveFromCache("WFUSR_FULL" & UserInfo.Id)

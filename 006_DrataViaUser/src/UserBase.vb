@@ -111,9 +111,10 @@ Public Class UserBaseManagement
 
 
           Catch ex As Exception
-            ' Load errors are logged, not rethrown. _provider stays Nothing, so the next access
+            ' Load errors are logged and rethrown. _provider stays Nothing, so the next access
             ' tries the load again.
             Events.Raise(EventTypes.Error, "Userbase Provider", "Userbase provider not loaded : " & ex.ToString, EventCodes.UserManagement, _provider)
+            Throw
 
           End Try
 
@@ -200,9 +201,10 @@ Public Class BaseUserBaseProvider
     Try
 
       Call DrataVia.Data.DataMapping.DeleteItem(GetType(ValueObjects.UserBase), CStr(UserId), "")
-      ' Removes only the plain entry, e.g. "WFUSRBS42" for id 42. This call does not touch the
-      ' "_FULL" entry or any lookup-value keys.
+      ' Removes the plain and full entries, e.g. "WFUSRBS42" and "WFUSRBS_FULL42" for id 42. A
+      ' lookup-value key left behind finds no entry under its id and falls through to the data.
       CacheManagement.RemoveFromCache("WFUSRBS" & UserId)
+      CacheManagement.RemoveFromCache("WFUSRBS_FULL" & UserId)
 
     Catch ex As Exception
       Events.Raise(EventTypes.Error, "UserBase Management", "Delete User Error : " & ex.Message, EventCodes.UserManagement, ex)
@@ -376,10 +378,20 @@ Public Class BaseUserBaseProvider
       'should only happen here and not on the user class.
       UserInfo.Login = DrataVia.Library.User.ParseNumericLogin(UserInfo.Login)
 
+      ' The old record is read from the data before saving, since the cached one may be the very
+      ' object passed in, so the lookup keys of its values can be removed.
+      Dim oldUserInfo As New ValueObjects.UserBase
+      DataMapping.GetItem(oldUserInfo, UserInfo.Id, "", False, False)
       DataMapping.UpdateItem(UserInfo, "")
-      ' Caches the passed object under the plain key only. An entry under "WFUSRBS_FULL" & id is
-      ' not refreshed here.
+      ' Caches the passed object under the plain key; the "_FULL" entry is loaded again when asked.
       CacheManagement.SaveToCache("WFUSRBS" & UserInfo.Id, UserInfo)
+      CacheManagement.RemoveFromCache("WFUSRBS_FULL" & UserInfo.Id)
+      If oldUserInfo IsNot Nothing Then
+        CacheManagement.RemoveFromCache("WFUSRBS_Guid_" & oldUserInfo.Guid)
+        CacheManagement.RemoveFromCache("WFUSRBS_Login_" & oldUserInfo.Login)
+        CacheManagement.RemoveFromCache("WFUSRBS_WinLogon_" & oldUserInfo.WinLogon)
+        CacheManagement.RemoveFromCache("WFUSRBS_Email_" & oldUserInfo.Email)
+      End If
 
       Return True
     Catch ex As Exception

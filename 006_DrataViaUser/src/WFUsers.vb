@@ -70,8 +70,9 @@ Public Class WFUsers
               Events.Raise(EventTypes.Error, "User Provider", "User provider not found", EventCodes.UserManagement, _provider)
             End If
           Catch ex As Exception
-            ' Logged, not rethrown. _provider stays Nothing, so the next access retries.
+            ' Logged and rethrown. _provider stays Nothing, so the next access retries.
             Events.Raise(EventTypes.Error, "User Provider", "User provider not loaded : " & ex.ToString, EventCodes.UserManagement, _provider)
+            Throw
 
           End Try
 

@@ -21,9 +21,12 @@ Public Class UserTests
         Assert.Equal(id, DrataVia.User.UserBase.GetUserbyEmail("ann@example.org").Id)
         Assert.Equal(id, DrataVia.User.UserBase.FindUser("Email", "ann@example.org").Id)
 
+        Assert.Equal(id, DrataVia.User.UserBase.GetUser(id, True).Id)
         ub.Email = "ann@example.com"
         Assert.True(DrataVia.User.UserBase.UpdateUser(ub))
         Assert.Equal("ann@example.com", DrataVia.User.UserBase.GetUser(id).Email)
+        Assert.Equal("ann@example.com", DrataVia.User.UserBase.GetUser(id, True).Email)
+        Assert.Equal(0, DrataVia.User.UserBase.GetUserbyEmail("ann@example.org").Id)
         DrataVia.User.UserBase.AddUser(NewUserBase("bob"))
         Dim logins As New List(Of String)
         For Each u As DrataVia.ValueObjects.UserBase In DrataVia.User.UserBase.ListUser()
@@ -32,6 +35,7 @@ Public Class UserTests
         Assert.Equal(New String() {"ann", "bob"}, logins)
 
         Assert.True(DrataVia.User.UserBase.DeleteUser(id))
+        Assert.Equal(0, DrataVia.User.UserBase.GetUser(id, True).Id)
         Assert.Equal(0, DrataVia.User.UserBase.GetUserbyLogin("nobody").Id)
         Assert.Equal(1, DrataVia.User.UserBase.ListUser().Count)
     End Sub
@@ -61,6 +65,11 @@ Public Class UserTests
         Assert.True(WFUsers.UpdateUser(u))
         found = WFUsers.GetUserObject() : WFUsers.GetUserbyLogin(found, "carl2") : Assert.Equal("Carl Renamed", found.FullName)
         found = WFUsers.GetUserObject() : WFUsers.GetUserbyLogin(found, "carl") : Assert.Equal(0, found.Id)
+        found = WFUsers.GetUserObject() : WFUsers.FindUser(found, "Email", "carl@example.org")
+        found.Email = "carl@example.com"
+        Assert.True(WFUsers.UpdateUser(found))
+        WFUsers.GetUser(found, id)
+        found = WFUsers.GetUserObject() : WFUsers.FindUser(found, "Email", "carl@example.org") : Assert.Equal(0, found.Id)
         Assert.Equal(1, WFUsers.ListUser().Count)
         Assert.True(WFUsers.DeleteUser(id))
         Assert.Equal(0, WFUsers.ListUser().Count)
@@ -87,6 +96,10 @@ Public Class UserTests
         Assert.Equal("dora@example.com", DrataVia.User.UserBase.GetUser(u.UserBaseId).Email)
         provider.DeleteUser(id)
         Assert.Equal(0, DrataVia.User.UserBase.GetUser(u.UserBaseId).Id)
+
+        Dim plain As New DrataVia.User.Provider()
+        plain.Initialize("plain", New Specialized.NameValueCollection())
+        Assert.Equal("plain", plain.Name)
     End Sub
 
     <Fact>
@@ -161,6 +174,7 @@ Public Class UserTests
         AddMember("zed", "anna2", "Zed")
         AddMember("anna", "DOM\anna", "First")
         AddMember("annie", "DOM\annie", "Not approved", Approved:=False)
+        WFUsers.AddUser(NewUser("annonly"))
         Assert.Equal(New String() {"anna", "zed", "yan"}, Logins(WFUsers.FindUsers("ann")))
         Assert.Equal(New String() {"anna", "zed"}, Logins(WFUsers.FindUsers("ann", 2)))
         Assert.Equal(4 - 1, WFUsers.FindUsers("").Count)
