@@ -205,8 +205,8 @@ Public Class Provider
         Dim uinfo As UserBase
 
         For i As Short = 0 To ValueObjectCollection.Count - 1
-            DirectCast(ValueObjectCollection(i), ValueObjects.Membership).ReplaceNullDates()
             Dim Membership As ValueObjects.Membership = DirectCast(ValueObjectCollection(i), ValueObjects.Membership)
+            Membership.ReplaceNullDates()
             UserName = GetUserName(Membership.UserId, True)
             uinfo = GetUserBase(UserName, True)
             retColl.Add(New MembershipUser(_ProviderName, UserName, Membership.UserId, uinfo.Email, _
@@ -216,7 +216,6 @@ Public Class Provider
                                            CType(Membership.LastActivityDate, DateTime), _
                                            CType(Membership.LastPwdChange, DateTime), _
                                            CType(Membership.LastLockedOutDate, DateTime)))
-            Membership = Nothing
         Next
 
         Return retColl
@@ -228,17 +227,14 @@ Public Class Provider
         uinfo = GetUserBase(UserName, True)
 
         MembershipVO.ReplaceNullDates()
-        Dim Membership As ValueObjects.Membership = MembershipVO
-        Dim retVal As New MembershipUser(_ProviderName, UserName, Membership.UserId, uinfo.Email, _
-                                         Membership.PwdQuestion, _
-                                         String.Empty, Membership.IsApproved, Membership.IsLockedout, _
-                                         CType(Membership.CreateDate, DateTime), _
-                                         CType(Membership.LastLoginDate, DateTime), _
-                                         CType(Membership.LastActivityDate, DateTime), _
-                                         CType(Membership.LastPwdChange, DateTime), _
-                                         CType(Membership.LastLockedOutDate, DateTime))
-        Membership = Nothing
-        Return retVal
+        Return New MembershipUser(_ProviderName, UserName, MembershipVO.UserId, uinfo.Email, _
+                                  MembershipVO.PwdQuestion, _
+                                  String.Empty, MembershipVO.IsApproved, MembershipVO.IsLockedout, _
+                                  CType(MembershipVO.CreateDate, DateTime), _
+                                  CType(MembershipVO.LastLoginDate, DateTime), _
+                                  CType(MembershipVO.LastActivityDate, DateTime), _
+                                  CType(MembershipVO.LastPwdChange, DateTime), _
+                                  CType(MembershipVO.LastLockedOutDate, DateTime))
     End Function
 
     Private Sub UpdateFailureCount(ByVal username As String, Optional ByVal Answer As Boolean = False)
@@ -402,8 +398,7 @@ Public Class Provider
         _MinRequiredNonAlphanumericCharacters = _
             Convert.ToInt32(GetConfigValue(config("minRequiredNonalphanumericCharacters"), "1"))
         _MinRequiredPasswordLength = Convert.ToInt32(GetConfigValue(config("minRequiredPasswordLength"), "7"))
-        _PasswordStrengthRegularExpression = _
-            Convert.ToString(GetConfigValue(config("passwordStrengthRegularExpression"), ""))
+        _PasswordStrengthRegularExpression = GetConfigValue(config("passwordStrengthRegularExpression"), "")
         _EnablePasswordReset = Convert.ToBoolean(GetConfigValue(config("enablePasswordReset"), "True"))
         _EnablePasswordRetrieval = _
             Convert.ToBoolean(GetConfigValue(config("enablePasswordRetrieval"), "True"))
@@ -669,8 +664,7 @@ Public Class Provider
 
             Dim filterCriteria As List(Of IFilter) = New List(Of IFilter)
             filterCriteria.Add(DataMapping.Expressions.CreateFilter("LastActivityDate", IListFilter.CompareType.GreaterThan, CompareDate, True))
-            Dim BaseCollection As IList = DataMapping.ListItems(GetType(ValueObjects.Membership), "", False, Nothing, filterCriteria, Nothing, 0, 0)
-            Return BaseCollection
+            Return DataMapping.ListItems(GetType(ValueObjects.Membership), "", False, Nothing, filterCriteria, Nothing, 0, 0)
         Catch ex As Exception
             Events.Raise(EventTypes.Error, "Membership Provider", ex.ToString(), EventCodes.Membership, ex)
             Throw New ProviderException(ProviderMessages.GetText("errormessage", ""))
@@ -680,8 +674,7 @@ Public Class Provider
 
     Public Overrides Function GetNumberOfUsersOnline() As Integer
         Try
-            Dim oUsersOnline As IList = Me.GetUsersOnline
-            Return oUsersOnline.Count
+            Return GetUsersOnline().Count
         Catch ex As Exception
             Return 0
         End Try
