@@ -31,7 +31,7 @@ Public Class QuaneNiaTests
 
     <Fact>
     Public Sub Q1_Start()
-        Dim folder As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../002_QuaneNia/src/bin/Debug/net48"))
+        Dim folder As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../src/QuaneNia/bin/Debug/net48"))
         If IO.Directory.Exists(IO.Path.Combine(folder, "logs")) Then IO.Directory.Delete(IO.Path.Combine(folder, "logs"), True)
         IO.File.Delete(IO.Path.Combine(folder, "quanenia.db"))
         Dim start As New Diagnostics.ProcessStartInfo("mono", "QuaneNia.exe") With {.WorkingDirectory = folder, .UseShellExecute = False, .RedirectStandardOutput = True}
