@@ -76,7 +76,7 @@ Public Module ImportRoles
         Dim lorvavexRoles As List(Of ImportRole) = DBContext.ListItems(Of ImportRole)(Nothing, Filter.CreateFilter( _
                                                                                     Expressions.CreateFilter( _
                                                                                         "Owner", IListFilter.CompareType.Equal, settings.RolesSubportalId, True)), _
-                                                                                    Nothing, 0, 0, Nothing, True, CacheType.None).ToList()
+                                                                                    Nothing, 0, 0, Nothing, True, CacheType.None)
 
 
         Dim rolesToCreate As New List(Of ADImportedRole)
@@ -160,7 +160,7 @@ Public Module ImportRoles
             Try
                 ' The source is set to this provider's alias so later runs recognise the role as
                 ' theirs to update or disable.
-                Dim zRole As ImportRole = New ImportRole() With {.Guid = Guid.NewGuid.ToString(), _
+                Dim newRole As ImportRole = New ImportRole() With {.Guid = Guid.NewGuid.ToString(), _
                                                               .Owner = subportalId, _
                                                               .Source = provider.ImportAlias, _
                                                               .SystemRole = False, _
@@ -168,10 +168,10 @@ Public Module ImportRoles
                                                               .Enabled = True, _
                                                               .Name = adRole.RoleName}
                 'add the role
-                DBContext.AddItem(zRole, Nothing)
-                LogMessage("AddRoles", String.Format("Role {0} added with Id [{1}]!", zRole.Name, zRole.Id))
+                DBContext.AddItem(newRole, Nothing)
+                LogMessage("AddRoles", String.Format("Role {0} added with Id [{1}]!", newRole.Name, newRole.Id))
                 'Add users to the role
-                AddUsersToRole(zRole.Id, zRole.Name, adRole.Users)
+                AddUsersToRole(newRole.Id, newRole.Name, adRole.Users)
                 addedRoles += 1
             Catch ex As Exception
                 LogMessage("AddRoles", adRole.RoleName, ex)
@@ -196,12 +196,12 @@ Public Module ImportRoles
         For Each updateRole In roles
             Try
                 'Get Lorvavex Role
-                Dim zRole As DrataVia.ValueObjects.Role = DrataVia.Role.WFRoles.GetRole(updateRole.LorvavexRole.Id)
+                Dim lorvavexRole As DrataVia.ValueObjects.Role = DrataVia.Role.WFRoles.GetRole(updateRole.LorvavexRole.Id)
                 'Enable Role
-                If Not zRole.Enabled Then
-                    zRole.Enabled = True
-                    DrataVia.Role.WFRoles.UpdateRole(zRole)
-                    LogMessage("UpdateRoles", String.Format("Role {0} [{1}] enabled.", zRole.Name, zRole.Id))
+                If Not lorvavexRole.Enabled Then
+                    lorvavexRole.Enabled = True
+                    DrataVia.Role.WFRoles.UpdateRole(lorvavexRole)
+                    LogMessage("UpdateRoles", String.Format("Role {0} [{1}] enabled.", lorvavexRole.Name, lorvavexRole.Id))
                 End If
                 'Update role users if UpdateRoleUsers setting is enabled
                 If updateRoleUsers Then
@@ -229,20 +229,20 @@ Public Module ImportRoles
     Public Sub DisableRoles(roles As IEnumerable(Of ImportRole))
         Dim disabledRoles As Integer = 0
         Dim errorCounter As Integer = 0
-        For Each zRole In roles
+        For Each role In roles
             Try
                 'Get Lorvavex Role
-                Dim lorvavexRole As DrataVia.ValueObjects.Role = DrataVia.Role.WFRoles.GetRole(zRole.Id)
+                Dim lorvavexRole As DrataVia.ValueObjects.Role = DrataVia.Role.WFRoles.GetRole(role.Id)
                 'Disable the role
                 lorvavexRole.Enabled = False
                 DrataVia.Role.WFRoles.UpdateRole(lorvavexRole)
                 'Remove all users from the role
-                RemoveUsersFromRole(zRole.Id)
+                RemoveUsersFromRole(role.Id)
                 LogMessage("DisableRoles", String.Format("Role {0} [{1}] disabled. All users removed from role.", lorvavexRole.Name, lorvavexRole.Id))
                 disabledRoles += 1
             Catch ex As Exception
-                LogMessage("DisableRoles", zRole.Name, ex)
-                ConsoleLogger.ConsoleWriteLine("##ERROR: Error disabling role {0}!", zRole.Name)
+                LogMessage("DisableRoles", role.Name, ex)
+                ConsoleLogger.ConsoleWriteLine("##ERROR: Error disabling role {0}!", role.Name)
                 errorCounter += 1
             End Try
         Next
@@ -272,7 +272,7 @@ Public Module ImportRoles
             Dim user As DrataVia.ValueObjects.UserBase = DrataVia.User.UserBase.FindUser("WinLogon", winlogon)
             'If a user is found add it to role 
             If user IsNot Nothing AndAlso user.Id > 0 AndAlso Not roleUserIds.Contains(user.Id) Then
-                roleUserIds.Add(user.id)
+                roleUserIds.Add(user.Id)
                 LogMessage("AddUsersToRole", String.Format("User {0} will be added to role {1} [{2}].", winlogon, rolename, roleId))
 
             Else
@@ -288,39 +288,39 @@ Public Module ImportRoles
     Public Sub UpdateUsersToRole(roleId As Integer, rolename As String, winlogons As IEnumerable(Of String))
         'Get role and enumerate users
         Dim role As DrataVia.ValueObjects.Role = DrataVia.Role.WFRoles.GetRole(roleId, True)
-        Dim rolesToRemove As New List(Of Integer)
+        Dim usersToRemove As New List(Of Integer)
         ' Every current member starts as a candidate for removal. Each AD user who is already a
         ' member is struck off, and whoever is left is removed. Example: members {1,2,3}, AD
         ' resolves to {2,4}: add {4}, remove {1,3}.
-        If role.Users IsNot Nothing Then rolesToRemove.AddRange(From u In role.Users Select u.Id)
-        Dim rolesToAdd As New List(Of Integer)
+        If role.Users IsNot Nothing Then usersToRemove.AddRange(From u In role.Users Select u.Id)
+        Dim usersToAdd As New List(Of Integer)
         'Get users and add them to the users to add list if they are not already added
         For Each winlogon In winlogons
             Dim user As DrataVia.ValueObjects.UserBase = DrataVia.User.UserBase.FindUser("WinLogon", winlogon)
             'If a user is found and it isn't in the existing role users list, add it to role 
-            If user IsNot Nothing AndAlso user.id > 0 AndAlso Not rolesToAdd.Contains(user.id) Then
+            If user IsNot Nothing AndAlso user.Id > 0 AndAlso Not usersToAdd.Contains(user.Id) Then
                 'If user is already in role, remove it from the users to remove list and log
-                If rolesToRemove.Contains(user.Id) Then
-                    rolesToRemove.Remove(user.Id)
+                If usersToRemove.Contains(user.Id) Then
+                    usersToRemove.Remove(user.Id)
                     LogMessage("UpdateUsersToRole", String.Format("User {0} is already on role {1} [{2}].Skipped", winlogon, rolename, roleId))
                 Else
                     LogMessage("UpdateUsersToRole", String.Format("User {0} will be added to role {1} [{2}].", winlogon, rolename, roleId))
-                    rolesToAdd.Add(user.id)
+                    usersToAdd.Add(user.Id)
                 End If
             Else
                 LogMessage("UpdateUsersToRole", String.Format("User {0} not found to be added to role {1} [{2}]. Skipped.", winlogon, rolename, roleId))
             End If
         Next
         'Add users to the role
-        If rolesToAdd.Count > 0 Then
+        If usersToAdd.Count > 0 Then
             ' Users are appended before the extra ones are removed.
-            DrataVia.Role.WFRoles.AppendUsersToRole(roleId, rolesToAdd.ToArray())
-            LogMessage("UpdateUsersToRole", String.Format("{0} users added to role {1}.", rolesToAdd.Count, roleId))
+            DrataVia.Role.WFRoles.AppendUsersToRole(roleId, usersToAdd.ToArray())
+            LogMessage("UpdateUsersToRole", String.Format("{0} users added to role {1}.", usersToAdd.Count, roleId))
         End If
         'Remove extra users from the role
-        If rolesToRemove.Count > 0 Then
-            DrataVia.Role.WFRoles.RemoveUsersFromRole(roleId, rolesToRemove.ToArray())
-            LogMessage("UpdateUsersToRole", String.Format("{0} users removed from role {1}.", rolesToRemove.Count, roleId))
+        If usersToRemove.Count > 0 Then
+            DrataVia.Role.WFRoles.RemoveUsersFromRole(roleId, usersToRemove.ToArray())
+            LogMessage("UpdateUsersToRole", String.Format("{0} users removed from role {1}.", usersToRemove.Count, roleId))
         End If
 
     End Sub

@@ -53,13 +53,13 @@ Public Module ImportUsers
     LogMessage("ImportUsers", String.Format("Users read from AD: {0}", importedUsers.Count))
     ConsoleLogger.ConsoleWriteLine("##USERS READ FROM AD   : {0}", importedUsers.Count)
 
-    Dim lorvavexUsers As List(Of ImportUser) = DBContext.ListItems(Of ImportUser)(Nothing, Nothing, Nothing, 0, 0, Nothing, True, Nothing).ToList()
+    Dim lorvavexUsers As List(Of ImportUser) = DBContext.ListItems(Of ImportUser)(Nothing, Nothing, Nothing, 0, 0, Nothing, True, Nothing)
     Dim usersToBeAdded As New List(Of ADImportedUser)
     Dim usersToBeUpdated As New List(Of UpdateUser)
 
     'BUILDS ADD AND UPDATE LISTS
     For Each adUser As ADImportedUser In importedUsers
-      Dim lorvavexUser As ImportUser = lorvavexUsers.Where(Function(u) Not u.WinLogon Is Nothing AndAlso u.WinLogon.ToLower.Trim.Equals(adUser.WinLogon.ToLower.Trim)).Select(Function(u) u).FirstOrDefault
+      Dim lorvavexUser As ImportUser = lorvavexUsers.Where(Function(u) Not u.WinLogon Is Nothing AndAlso u.WinLogon.ToLower.Trim.Equals(adUser.WinLogon.ToLower.Trim)).FirstOrDefault
       If lorvavexUser Is Nothing Then
         'User is not present, should be added
         usersToBeAdded.Add(adUser)
@@ -72,7 +72,7 @@ Public Module ImportUsers
     Next
 
     'Builds Disable User list
-    Dim usersToBeDisabled As ImportUser() = lorvavexUsers.Where(Function(u) Not u.Source Is Nothing AndAlso u.Source.ToLower.Trim.Equals(provider.ImportAlias.ToLower.Trim)).Select(Function(u) u).ToArray
+    Dim usersToBeDisabled As ImportUser() = lorvavexUsers.Where(Function(u) Not u.Source Is Nothing AndAlso u.Source.ToLower.Trim.Equals(provider.ImportAlias.ToLower.Trim)).ToArray
     Dim totalUsers As Integer = License.GetMaxUsers
 
     'BEGINS DISABLING EXISTING USERS
@@ -270,11 +270,11 @@ Public Module ImportUsers
     For Each prop As PropertyInfo In updateProperties
       If prop.Name.ToLower.Trim.Equals("guid") Then Continue For
 
-      Dim aValue As Object = prop.GetValue(updateValues)
-      Dim bValue As Object = prop.GetValue(existingValues)
+      Dim newValue As Object = prop.GetValue(updateValues)
+      Dim currentValue As Object = prop.GetValue(existingValues)
 
-      If aValue <> bValue AndAlso Not aValue Is Nothing AndAlso aValue.ToString.Trim <> String.Empty AndAlso aValue.ToString.Trim <> "0" AndAlso aValue.ToString.ToLower.Trim <> "false" Then
-        prop.SetValue(existingValues, aValue)
+      If newValue <> currentValue AndAlso Not newValue Is Nothing AndAlso newValue.ToString.Trim <> String.Empty AndAlso newValue.ToString.Trim <> "0" AndAlso newValue.ToString.ToLower.Trim <> "false" Then
+        prop.SetValue(existingValues, newValue)
         hasChanged = True
       End If
     Next

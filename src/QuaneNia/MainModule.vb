@@ -44,11 +44,11 @@ Module MainModule
     'Awaits for Ctrl+C to end app
     If Not LorvavexImportConfiguration.SilentMode Then
       ConsoleLogger.ConsoleWriteLine("Hit Ctrl + C to end...")
-      Dim [exit] As Boolean = True
-      While [exit]
+      Dim waiting As Boolean = True
+      While waiting
         Dim KeyInfo As ConsoleKeyInfo = System.Console.ReadKey(True)
         If (KeyInfo.Modifiers And ConsoleModifiers.Control) <> 0 AndAlso KeyInfo.Key = ConsoleKey.C Then
-          [exit] = False
+          waiting = False
         End If
         System.Threading.Thread.Sleep(500)
       End While
