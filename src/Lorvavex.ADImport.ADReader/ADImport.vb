@@ -212,8 +212,8 @@ Public Class ADImport : Implements IDisposable
             ' 1.2.840.113556.1.4.803 is a bitwise AND, and bit 2 of userAccountControl marks a
             ' disabled account. UserFilter is appended as is, so it must be empty or a complete
             ' filter part such as "(department=IT)".
-            Dim filter As String = String.Format(String.Format("(&(objectClass=user)(objectCategory=person)(!(userAccountControl:1.2.840.113556.1.4.803:=2)){0})",
-                                                  configuration.UserFilter))
+            Dim filter As String = String.Format("(&(objectClass=user)(objectCategory=person)(!(userAccountControl:1.2.840.113556.1.4.803:=2)){0})",
+                                                 configuration.UserFilter)
 
             LogMessage("ListADUsers", String.Format("Import filter: {0}",
                                               filter))
@@ -280,8 +280,8 @@ Public Class ADImport : Implements IDisposable
                 LogMessage("ListADUsersFromRoles", String.Format("Total roles found: {0}",
                                                   response.Entries.Count))
 
-                For Each aduser As System.DirectoryServices.Protocols.SearchResultEntry In response.Entries
-                    infos = ReadProperty(aduser, "distinguishedName")
+                For Each adRole As System.DirectoryServices.Protocols.SearchResultEntry In response.Entries
+                    infos = ReadProperty(adRole, "distinguishedName")
 
                     If String.IsNullOrWhiteSpace(infos) Then
                         LogMessage("ListADUsersFromRoles", "Cannot read role distinguishedName. skipped")
@@ -315,7 +315,7 @@ Public Class ADImport : Implements IDisposable
     ''' Reads and convert a collection of users from an Role and add them into another Collection
     ''' </summary>
     Public Shared Sub AppendRoleUsers(ByRef baseList As Generic.List(Of ADImportedUser),
-                                      roleName As String,
+                                      roleDistinguishedName As String,
                                       fields As Configuration.Fields,
                                       configuration As Configuration.ADProvider,
                                       maxItems As Integer)
@@ -348,7 +348,7 @@ Public Class ADImport : Implements IDisposable
             Dim response = SendRequest(configuration,
                                        String.Format("(&(objectClass=user)(objectCategory=person)(!(userAccountControl:1.2.840.113556.1.4.803:=2)){0}(memberOf={1}))",
                                                      configuration.UserFilter,
-                                                     EscapeFilterValue(roleName)),
+                                                     EscapeFilterValue(roleDistinguishedName)),
                                        requestedProperties.ToArray)
             LogMessage("AppendRoleUsers", String.Format("Total users found: {0}",
                                               response.Entries.Count))
@@ -363,7 +363,7 @@ Public Class ADImport : Implements IDisposable
                 Dim user = ToUser(aduser, fields, configuration)
                 If user IsNot Nothing AndAlso Not baseList.Contains(user) Then
                     LogMessage("AppendRoleUsers", String.Format("User {0} added to {1}",
-                                                      user.WinLogon, roleName))
+                                                      user.WinLogon, roleDistinguishedName))
                     baseList.Add(user)
                 End If
                 If baseList.Count >= maxItems Then
@@ -513,8 +513,8 @@ Public Class ADImport : Implements IDisposable
         If entry.Attributes.Contains(propertyName) Then
             Dim attributes As System.DirectoryServices.Protocols.DirectoryAttribute = entry.Attributes(propertyName)
             Dim result As New Generic.List(Of String)
-            For Each bAttribute As Byte() In attributes
-                result.Add(System.Text.Encoding.UTF8.GetString(bAttribute))
+            For Each value As Byte() In attributes
+                result.Add(System.Text.Encoding.UTF8.GetString(value))
             Next
             Return String.Join(",", result)
         End If
@@ -582,15 +582,15 @@ Public Class ADImport : Implements IDisposable
                 LogMessage("ListADRoles", String.Format("Total roles found: {0}",
                                                   response.Entries.Count))
 
-                For Each arole As System.DirectoryServices.Protocols.SearchResultEntry In response.Entries
-                    infos = ReadProperty(arole, "cn")
+                For Each adRole As System.DirectoryServices.Protocols.SearchResultEntry In response.Entries
+                    infos = ReadProperty(adRole, "cn")
 
                     If String.IsNullOrWhiteSpace(infos) Then
                         LogMessage("ListADRoles", "Cannot read role cn. skipped")
                         Continue For
                     End If
 
-                    Dim role = ToRole(arole, configuration)
+                    Dim role = ToRole(adRole, configuration)
                     ' ToRole lists each role's members through ListRoleUsers, which disposes the
                     ' shared connection. Each following role reconnects.
                     If role IsNot Nothing AndAlso Not result.Contains(role) Then result.Add(role)
@@ -645,13 +645,13 @@ Public Class ADImport : Implements IDisposable
     ''' <summary>
     ''' Lists the Users of a Role
     ''' </summary>
-    Public Shared Function ListRoleUsers(roleName As String,
+    Public Shared Function ListRoleUsers(roleDistinguishedName As String,
                                          configuration As Configuration.ADProvider) As IEnumerable(Of String)
 
         Try
             ' Returns Nothing for a blank DN or on error, and an empty list when the group has no
             ' members.
-            If String.IsNullOrWhiteSpace(roleName) Then
+            If String.IsNullOrWhiteSpace(roleDistinguishedName) Then
                 LogMessage("ListRoleUsers", "Role distinguished name cannot be read. Users can't be added.")
                 Return Nothing
             End If
@@ -661,16 +661,15 @@ Public Class ADImport : Implements IDisposable
                 "samAccountName", "memberOf"
             }
 
-            ' roleName here is the group's distinguished name, not its cn. Unlike the user import
-            ' filters, this filter does not exclude disabled accounts.
+            ' Unlike the user import filters, this filter does not exclude disabled accounts.
             Dim response = SendRequest(configuration,
                                        String.Format("(&(objectClass=user)(objectCategory=person){0}(memberOf={1}))",
                                                      configuration.UserFilter,
-                                                     EscapeFilterValue(roleName)),
+                                                     EscapeFilterValue(roleDistinguishedName)),
                                        requestedProperties.ToArray)
 
             LogMessage("ListRoleUsers", String.Format("Users found on {0}: {1}",
-                                                      roleName, response.Entries.Count))
+                                                      roleDistinguishedName, response.Entries.Count))
             For Each aduser As System.DirectoryServices.Protocols.SearchResultEntry In response.Entries
                 Dim user As String = ReadProperty(aduser, "samAccountName")
                 If String.IsNullOrWhiteSpace(user) Then Continue For
@@ -681,19 +680,19 @@ Public Class ADImport : Implements IDisposable
                 If Not result.Contains(user) Then
                     result.Add(user)
                     LogMessage("ListRoleUsers", String.Format("User {0} added to {1}",
-                                                      user, roleName))
+                                                      user, roleDistinguishedName))
 
                 End If
 
             Next
 
             LogMessage("ListRoleUsers", String.Format("Users added to {0}: {1}",
-                                                      roleName, result.Count))
+                                                      roleDistinguishedName, result.Count))
 
             Return result
 
         Catch ex As Exception
-            LogMessage("ListRoleUsers", roleName, ex)
+            LogMessage("ListRoleUsers", roleDistinguishedName, ex)
         Finally
             DisposeConnection()
         End Try
