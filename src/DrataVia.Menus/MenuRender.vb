@@ -29,7 +29,7 @@ Public Class MenuRender
         End If
         'Start New Feature in MenyRender Library
         Dim sMenuPatterns As Hashtable
-        Dim IsVisible As Boolean
+        Dim IsHidden As Boolean
         Dim counter As Integer
         Dim thisMenu As Menu = Configuration.GetMenuConfigbyAlias(MenuAlias, MenuStyleAlias, True)
         If thisMenu Is Nothing OrElse thisMenu.Id < 1 Then
@@ -42,15 +42,15 @@ Public Class MenuRender
         If thisMenu.Readers <> "" And Not (Credentials.IsInRoles(thisMenu.Readers, ";")) Then
             'Not Allowed
             Events.Raise(EventTypes.Debug, "MenuScripts", "MenuScriptAborted - User not allowed", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
-            Dim WName As String = "Anonymous"
-            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then WName = System.Web.HttpContext.Current.User.Identity.Name
-            Events.Raise(EventTypes.Error, "MenuScripts", String.Format("User {0} cannot access menu {1}", WName, MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
+            Dim UserName As String = "Anonymous"
+            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then UserName = System.Web.HttpContext.Current.User.Identity.Name
+            Events.Raise(EventTypes.Error, "MenuScripts", String.Format("User {0} cannot access menu {1}", UserName, MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return ""
         End If
         If thisMenu.Items.Count = 0 Then
             Events.Raise(EventTypes.Debug, "MenuScripts", "MenuScriptAborted - User not allowed", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
-            Dim WName As String = "Anonymous"
-            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then WName = System.Web.HttpContext.Current.User.Identity.Name
+            Dim UserName As String = "Anonymous"
+            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then UserName = System.Web.HttpContext.Current.User.Identity.Name
             Events.Raise(EventTypes.Error, "MenuScripts", String.Format("Menu {0} has no items", MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return ""
         End If
@@ -90,41 +90,40 @@ Public Class MenuRender
         Dim HeightRowRoot As Short = 0
         If Not String.IsNullOrEmpty(Current.Request(MenuAlias)) Then RequestValue = Current.Request(MenuAlias)
 
-        Dim ChildMenus As New ArrayList
+        Dim HiddenItems As New ArrayList
         Dim MenuItems As New SortedList(Of Integer, SortedList(Of String, MenuItem))
         For Each thisMenuItem As MenuItem In thisMenu.Items
-            IsVisible = False
+            IsHidden = False
             thisMenuItem.Hierarchy = thisMenuItem.Hierarchy.Trim
             ' Each level is three characters of Hierarchy, so "001" is level 1 and "001004" level
             ' 2. Int truncates, so a stray extra character does not add a level.
             Dim thisLevel As Short = Int(thisMenuItem.Hierarchy.Length / 3)
             'Temporary Patch for Root Menus with undefined views
-            Dim iitem As MenuItem
+            Dim hiddenItem As MenuItem
 
-            ' ChildMenus here collects hidden items, not visible ones. These are LocalOnly items
-            ' when the site is not on Windows authentication, and items whose Readers the user
-            ' lacks. IsVisible = True therefore marks the item as left out.
+            ' HiddenItems collects the items left out: LocalOnly items when the site is not on
+            ' Windows authentication, items whose Readers the user lacks, and their children.
             If thisMenuItem.LocalOnly AndAlso Not (Settings.isWindowsAuthentication) Then
-                ChildMenus.Add(thisMenuItem)
-                IsVisible = True
+                HiddenItems.Add(thisMenuItem)
+                IsHidden = True
             ElseIf Not Credentials.isInRoles(thisMenuItem.Readers, ";") Then
-                ChildMenus.Add(thisMenuItem)
-                IsVisible = True
-            ElseIf thisLevel > 1 And ChildMenus.Count > 0 Then
+                HiddenItems.Add(thisMenuItem)
+                IsHidden = True
+            ElseIf thisLevel > 1 And HiddenItems.Count > 0 Then
                 ' Only hidden items seen earlier in thisMenu.Items are checked, so a child is
                 ' hidden with its parent only when the parent comes first in that order. The Exit
                 ' For right after the Add keeps the loop from enumerating the list it just
                 ' changed.
-                For Each iitem In ChildMenus
-                    If thisMenuItem.Hierarchy.Trim.StartsWith(iitem.Hierarchy.Trim) Then
-                        ChildMenus.Add(thisMenuItem)
-                        IsVisible = True
+                For Each hiddenItem In HiddenItems
+                    If thisMenuItem.Hierarchy.Trim.StartsWith(hiddenItem.Hierarchy.Trim) Then
+                        HiddenItems.Add(thisMenuItem)
+                        IsHidden = True
                         Exit For
                     End If
                 Next
             End If
             'End Temporary Patch for Root Menus
-            If Not IsVisible Then
+            If Not IsHidden Then
                 If thisLevel = 1 Then HeightRoot = HeightRoot + 1
                 ' The selected path is cut to its first three characters, the root ancestor,
                 ' because only root items are compared with it when rendering. RequestValue is "0"
@@ -196,7 +195,7 @@ Public Class MenuRender
     ''' </summary>
     Public Shared Function RenderMenuXML(ByVal MenuAlias As String, Optional ByVal Culture As String = "", Optional ByVal AddRoles As Boolean = False) As String
         Events.Raise(EventTypes.Debug, "RenderMenuXML", "MenuScriptStarted", EventCodes.MENU_SCRIPT_STARTED, Nothing)
-        Dim Visible As Boolean
+        Dim Hidden As Boolean
         Dim thisMenu As Menu = Configuration.GetMenuConfigbyAlias(MenuAlias, "", True)
         If String.IsNullOrEmpty(MenuAlias) OrElse thisMenu Is Nothing OrElse thisMenu.Id < 1 Then
             Events.Raise(EventTypes.Debug, "RenderMenuXML", "MenuScriptAborted", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
@@ -206,15 +205,15 @@ Public Class MenuRender
         If thisMenu.Readers <> "" And Not (Credentials.IsInRoles(thisMenu.Readers, ";")) Then
             'Not Allowed
             Events.Raise(EventTypes.Debug, "RenderMenuXML", "MenuScriptAborted - User not allowed", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
-            Dim WName As String = "Anonymous"
-            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then WName = System.Web.HttpContext.Current.User.Identity.Name
-            Events.Raise(EventTypes.Error, "RenderMenuXML", String.Format("User {0} cannot access menu {1}", WName, MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
+            Dim UserName As String = "Anonymous"
+            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then UserName = System.Web.HttpContext.Current.User.Identity.Name
+            Events.Raise(EventTypes.Error, "RenderMenuXML", String.Format("User {0} cannot access menu {1}", UserName, MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return ""
         End If
         If thisMenu.Items.Count = 0 Then
             Events.Raise(EventTypes.Debug, "RenderMenuXML", "MenuScriptAborted - User not allowed", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
-            Dim WName As String = "Anonymous"
-            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then WName = System.Web.HttpContext.Current.User.Identity.Name
+            Dim UserName As String = "Anonymous"
+            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then UserName = System.Web.HttpContext.Current.User.Identity.Name
             Events.Raise(EventTypes.Error, "RenderMenuXML", String.Format("Menu {0} has no items", MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return ""
         End If
@@ -232,28 +231,28 @@ Public Class MenuRender
         End If
         If Culture = "" Then Culture = Settings.currentCulture
 
-        Dim ChildMenus As New ArrayList
+        Dim HiddenItems As New ArrayList
         Dim MenuItems As New SortedList(Of String, MenuItem)
         For Each thisMenuItem As MenuItem In thisMenu.Items
-            Visible = False
+            Hidden = False
             thisMenuItem.Hierarchy = thisMenuItem.Hierarchy.Trim
             If thisMenuItem.LocalOnly AndAlso Not (Settings.isWindowsAuthentication) Then
-                ChildMenus.Add(thisMenuItem)
-                Visible = True
+                HiddenItems.Add(thisMenuItem)
+                Hidden = True
             ElseIf Not AddRoles AndAlso Not Credentials.isInRoles(thisMenuItem.Readers, ";") Then
-                ChildMenus.Add(thisMenuItem)
-                Visible = True
-            ElseIf Int(thisMenuItem.Hierarchy.Length / 3) > 1 And ChildMenus.Count > 0 Then
-                For Each iitem As MenuItem In ChildMenus
-                    If thisMenuItem.Hierarchy.Trim.StartsWith(iitem.Hierarchy.Trim) Then
-                        ChildMenus.Add(thisMenuItem)
-                        Visible = True
+                HiddenItems.Add(thisMenuItem)
+                Hidden = True
+            ElseIf Int(thisMenuItem.Hierarchy.Length / 3) > 1 And HiddenItems.Count > 0 Then
+                For Each hiddenItem As MenuItem In HiddenItems
+                    If thisMenuItem.Hierarchy.Trim.StartsWith(hiddenItem.Hierarchy.Trim) Then
+                        HiddenItems.Add(thisMenuItem)
+                        Hidden = True
                         Exit For
                     End If
                 Next
             End If
             ' For a repeated Hierarchy the first item is kept, as in RenderMenuScripts.
-            If Not Visible AndAlso Not MenuItems.ContainsKey(thisMenuItem.Hierarchy) Then
+            If Not Hidden AndAlso Not MenuItems.ContainsKey(thisMenuItem.Hierarchy) Then
                 MenuItems.Add(thisMenuItem.Hierarchy, thisMenuItem)
             End If
         Next thisMenuItem
@@ -318,7 +317,7 @@ Public Class MenuRender
                                         Optional ByVal AdminView As Boolean = False) As List(Of MenuItem)
         Dim MenuListObjects As New List(Of MenuItem)
         Events.Raise(EventTypes.Debug, "GetMenuObjects", "MenuScriptStarted", EventCodes.MENU_SCRIPT_STARTED, Nothing)
-        Dim Visible As Boolean
+        Dim Hidden As Boolean
         Dim thisMenu As Menu
         If AdminView Then
             thisMenu = Configuration.GetMenuConfigbyAlias(MenuAlias, "", False)
@@ -333,15 +332,15 @@ Public Class MenuRender
         If thisMenu.Readers <> "" And Not (Credentials.IsInRoles(thisMenu.Readers, ";")) Then
             'Not Allowed
             Events.Raise(EventTypes.Debug, "GetMenuObjects", "MenuScriptAborted - User not allowed", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
-            Dim WName As String = "Anonymous"
-            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then WName = System.Web.HttpContext.Current.User.Identity.Name
-            Events.Raise(EventTypes.Error, "GetMenuObjects", String.Format("User {0} cannot access menu {1}", WName, MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
+            Dim UserName As String = "Anonymous"
+            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then UserName = System.Web.HttpContext.Current.User.Identity.Name
+            Events.Raise(EventTypes.Error, "GetMenuObjects", String.Format("User {0} cannot access menu {1}", UserName, MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return MenuListObjects  ' Returns empty List
         End If
         If thisMenu.Items.Count = 0 Then
             Events.Raise(EventTypes.Debug, "GetMenuObjects", "MenuScriptAborted - User not allowed", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
-            Dim WName As String = "Anonymous"
-            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then WName = System.Web.HttpContext.Current.User.Identity.Name
+            Dim UserName As String = "Anonymous"
+            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then UserName = System.Web.HttpContext.Current.User.Identity.Name
             Events.Raise(EventTypes.Error, "GetMenuObjects", String.Format("Menu {0} has no items", MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return MenuListObjects  ' Returns empty List
         End If
@@ -358,29 +357,29 @@ Public Class MenuRender
         End If
         If Culture = "" Then Culture = Settings.currentCulture
 
-        Dim ChildMenus As New ArrayList
+        Dim HiddenItems As New ArrayList
         Dim MenuItems As New SortedList(Of String, MenuItem)
         For Each thisMenuItem As MenuItem In thisMenu.Items
-            Visible = False
+            Hidden = False
             thisMenuItem.Hierarchy = thisMenuItem.Hierarchy.Trim
             If Not AdminView Then
                 If thisMenuItem.LocalOnly AndAlso Not (Settings.isWindowsAuthentication) Then
-                    ChildMenus.Add(thisMenuItem)
-                    Visible = True
+                    HiddenItems.Add(thisMenuItem)
+                    Hidden = True
                 ElseIf Not Credentials.isInRoles(thisMenuItem.Readers, ";") Then
-                    ChildMenus.Add(thisMenuItem)
-                    Visible = True
-                ElseIf Int(thisMenuItem.Hierarchy.Length / 3) > 1 And ChildMenus.Count > 0 Then
-                    For Each iitem As MenuItem In ChildMenus
-                        If thisMenuItem.Hierarchy.Trim.StartsWith(iitem.Hierarchy.Trim) Then
-                            ChildMenus.Add(thisMenuItem)
-                            Visible = True
+                    HiddenItems.Add(thisMenuItem)
+                    Hidden = True
+                ElseIf Int(thisMenuItem.Hierarchy.Length / 3) > 1 And HiddenItems.Count > 0 Then
+                    For Each hiddenItem As MenuItem In HiddenItems
+                        If thisMenuItem.Hierarchy.Trim.StartsWith(hiddenItem.Hierarchy.Trim) Then
+                            HiddenItems.Add(thisMenuItem)
+                            Hidden = True
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not Visible Then
+            If Not Hidden Then
                 ' Items without a Hierarchy cannot be placed and are only logged.
                 If Not String.IsNullOrEmpty(thisMenuItem.Hierarchy) Then
                     ' A repeated Hierarchy is moved to the next free number in its last three
@@ -454,15 +453,15 @@ Public Class MenuRender
         If CheckCredentials And thisMenu.Readers <> "" And Not (Credentials.IsInRoles(thisMenu.Readers, ";")) Then
             'Not Allowed
             Events.Raise(EventTypes.Debug, "GetMenuObjects", "MenuScriptAborted - User not allowed", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
-            Dim WName As String = "Anonymous"
-            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then WName = System.Web.HttpContext.Current.User.Identity.Name
-            Events.Raise(EventTypes.Error, "GetMenuObjects", String.Format("User {0} cannot access menu {1}", WName, MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
+            Dim UserName As String = "Anonymous"
+            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then UserName = System.Web.HttpContext.Current.User.Identity.Name
+            Events.Raise(EventTypes.Error, "GetMenuObjects", String.Format("User {0} cannot access menu {1}", UserName, MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return MenuListObjects  ' Returns empty List
         End If
         If thisMenu.Items.Count = 0 Then
             Events.Raise(EventTypes.Debug, "GetMenuObjects", "MenuScriptAborted - User not allowed", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
-            Dim WName As String = "Anonymous"
-            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then WName = System.Web.HttpContext.Current.User.Identity.Name
+            Dim UserName As String = "Anonymous"
+            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then UserName = System.Web.HttpContext.Current.User.Identity.Name
             Events.Raise(EventTypes.Error, "GetMenuObjects", String.Format("Menu {0} has no items", MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return MenuListObjects  ' Returns empty List
         End If
@@ -520,15 +519,15 @@ Public Class MenuRender
         If thisMenu.Readers <> "" And Not (Credentials.IsInRoles(thisMenu.Readers, ";")) Then
             'Not Allowed
             Events.Raise(EventTypes.Debug, "RenderMenuULLI", "MenuScriptAborted - User not allowed", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
-            Dim WName As String = "Anonymous"
-            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then WName = System.Web.HttpContext.Current.User.Identity.Name
-            Events.Raise(EventTypes.Error, "RenderMenuULLI", String.Format("User {0} cannot access menu {1}", WName, MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
+            Dim UserName As String = "Anonymous"
+            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then UserName = System.Web.HttpContext.Current.User.Identity.Name
+            Events.Raise(EventTypes.Error, "RenderMenuULLI", String.Format("User {0} cannot access menu {1}", UserName, MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return ""
         End If
         If thisMenu.Items.Count = 0 Then
             Events.Raise(EventTypes.Debug, "RenderMenuULLI", "MenuScriptAborted - User not allowed", EventCodes.MENU_SCRIPT_ABORTED, Nothing)
-            Dim WName As String = "Anonymous"
-            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then WName = System.Web.HttpContext.Current.User.Identity.Name
+            Dim UserName As String = "Anonymous"
+            If System.Web.HttpContext.Current.User.Identity.IsAuthenticated Then UserName = System.Web.HttpContext.Current.User.Identity.Name
             Events.Raise(EventTypes.Error, "RenderMenuULLI", String.Format("Menu {0} has no items", MenuAlias), EventCodes.MENU_SCRIPT_ABORTED, Nothing)
             Return ""
         End If
