@@ -206,13 +206,13 @@ Public Class RoleProvider
         End If
         SubFilters.Add(RolesFilter)
 
-        Dim Users As ArrayList = CType(DataMapping.ListItems(GetType(UserBase), "", False, SortFields, Filters, SubFilters, 0, 0), ArrayList)
+        Dim Users As ArrayList = DataMapping.ListItems(GetType(UserBase), "", False, SortFields, Filters, SubFilters, 0, 0)
 
         Dim ReturnUsers() As String
 
         ' This query reuses the role subfilter to find the groups that contain the role, so it
         ' must run before SubFilters is replaced below.
-        Dim RoleGroups As ArrayList = CType(DataMapping.ListItems(GetType(RoleGroup), "", False, Nothing, Nothing, SubFilters, 0, 0), ArrayList)
+        Dim RoleGroups As ArrayList = DataMapping.ListItems(GetType(RoleGroup), "", False, Nothing, Nothing, SubFilters, 0, 0)
         If RoleGroups.Count > 0 Then
 
             Dim RoleGroupIds As New ArrayList
@@ -228,7 +228,7 @@ Public Class RoleProvider
 
             ' The same sort and login filter apply here, so group members must also match
             ' usernameToMatch.
-            Dim UsersinRoleGroup As ArrayList = CType(DataMapping.ListItems(GetType(UserBase), "", False, SortFields, Filters, SubFilters, 0, 0), ArrayList)
+            Dim UsersinRoleGroup As ArrayList = DataMapping.ListItems(GetType(UserBase), "", False, SortFields, Filters, SubFilters, 0, 0)
             If UsersinRoleGroup.Count > 0 Then
                 For idx As Short = 0 To UsersinRoleGroup.Count - 1
                     ' Members already in the list are not added a second time.
@@ -359,7 +359,7 @@ Public Class RoleProvider
         ' The session is destroyed once the members have been gathered.
         Dim SessionName As String = DataMapping.CreateSession(GetType(UserBase))
 
-        Dim RoleGroups As ArrayList = CType(DataMapping.ListItems(GetType(RoleGroup), SessionName, False, Nothing, Nothing, SubFilters, 0, 0), ArrayList)
+        Dim RoleGroups As ArrayList = DataMapping.ListItems(GetType(RoleGroup), SessionName, False, Nothing, Nothing, SubFilters, 0, 0)
 
         If RoleGroups.Count > 0 Then
             For idx As Short = 0 To RoleGroups.Count - 1

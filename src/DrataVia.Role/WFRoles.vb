@@ -98,11 +98,11 @@ Public Class WFRoles
         Return _RoleGroupManager.DeleteRoleGroup(Id)
     End Function
 
-    Public Shared Function ListRolesinGroup(ByVal RoleGroupId As Integer) As Global.System.Collections.Generic.IList(Of Global.DrataVia.ValueObjects.Role)
+    Public Shared Function ListRolesinGroup(ByVal RoleGroupId As Integer) As IList(Of ValueObjects.Role)
         Return _RoleGroupManager.ListRolesinGroup(RoleGroupId)
     End Function
 
-    Public Shared Function ListUserRoleGroups(ByVal UserId As Integer) As Global.System.Collections.Generic.IList(Of Global.DrataVia.ValueObjects.RoleGroup)
+    Public Shared Function ListUserRoleGroups(ByVal UserId As Integer) As IList(Of RoleGroup)
         Return _RoleGroupManager.ListUserRoleGroups(UserId)
     End Function
 
