@@ -76,14 +76,14 @@ Public Class UserBaseManagement
       SyncLock (_lock)
         If (_provider Is Nothing) Then
           Try
-            Dim s As DrataVia.Providers.UserBaseProviderSection = System.Web.Configuration.WebConfigurationManager.GetWebApplicationSection("DrataVia/UserBaseProvider")
+            Dim section As DrataVia.Providers.UserBaseProviderSection = System.Web.Configuration.WebConfigurationManager.GetWebApplicationSection("DrataVia/UserBaseProvider")
             ' Used when the config section is missing or names no provider.
             Dim providerPath As String = "DrataVia.User.BaseUserBaseProvider,DrataVia.User"
 
             'Assume that not specification is ok
-            If s IsNot Nothing Then
-              If Not String.IsNullOrEmpty(s.Provider) Then
-                providerPath = s.Provider
+            If section IsNot Nothing Then
+              If Not String.IsNullOrEmpty(section.Provider) Then
+                providerPath = section.Provider
               End If
             End If
 

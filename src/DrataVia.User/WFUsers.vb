@@ -15,7 +15,7 @@ Public Class WFUsers
       SyncLock (_lock)
         If (_provider Is Nothing) Then
           Try
-            Dim s As DrataVia.Providers.UserProviderSection = System.Web.Configuration.WebConfigurationManager.GetWebApplicationSection("DrataVia/UserProvider")
+            Dim section As DrataVia.Providers.UserProviderSection = System.Web.Configuration.WebConfigurationManager.GetWebApplicationSection("DrataVia/UserProvider")
             ' Used when the config section is missing or names no provider.
             Dim providerPath As String = "DrataVia.User.Provider,DrataVia.User"
             Dim ConnectionStringsName As String = ""
@@ -24,24 +24,24 @@ Public Class WFUsers
             Dim DetachUserBase As Boolean = False
 
             'Assume that not specification is ok
-            If s IsNot Nothing Then
-              If Not String.IsNullOrEmpty(s.Provider) Then
-                providerPath = s.Provider
+            If section IsNot Nothing Then
+              If Not String.IsNullOrEmpty(section.Provider) Then
+                providerPath = section.Provider
               End If
-              If Not String.IsNullOrEmpty(s.ConnectionStringName) Then
-                ConnectionStringsName = s.ConnectionStringName
-              End If
-
-              If Not String.IsNullOrEmpty(s.UserObjectName) Then
-                UserObjectName = s.UserObjectName
+              If Not String.IsNullOrEmpty(section.ConnectionStringName) Then
+                ConnectionStringsName = section.ConnectionStringName
               End If
 
-              If Not String.IsNullOrEmpty(s.UserBaseConnectionString) Then
-                UserBaseConnectionString = s.UserBaseConnectionString
+              If Not String.IsNullOrEmpty(section.UserObjectName) Then
+                UserObjectName = section.UserObjectName
+              End If
+
+              If Not String.IsNullOrEmpty(section.UserBaseConnectionString) Then
+                UserBaseConnectionString = section.UserBaseConnectionString
               End If
 
               ' Read whenever the section exists. Without the section it stays False.
-              DetachUserBase = s.DetachUserBase
+              DetachUserBase = section.DetachUserBase
             End If
 
             Dim providerName As String = providerPath
