@@ -49,7 +49,7 @@ Namespace Library
         ''' <summary>
         ''' The name of the culture the request runs in.
         ''' </summary>
-        Public Shared ReadOnly Property currentCulture() As String
+        Public Shared ReadOnly Property CurrentCulture() As String
             Get
                 Return Threading.Thread.CurrentThread.CurrentCulture.Name
             End Get
